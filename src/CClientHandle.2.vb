@@ -503,10 +503,10 @@ Partial Public Class CClientHandle
         If NewItem.OrderTime = "" Then
             sTMP = _T("點單時間有問題", "") & NewItem.OrderPID
             WriteLog(sTMP, msLogFile)
-            RaiseEvent Notify(sTMP)
+            RaiseEvent NotifyEvent(sTMP)
         Else
             sTMP2 = "ORDER:" & NewItem.OrderPID & "," & NewItem.OrderTime
-            RaiseEvent Notify(sTMP2)
+            RaiseEvent NotifyEvent(sTMP2)
         End If
         MsgOrderC1 = psAPID & psCmdType & "00000000"
         Exit Function

@@ -437,7 +437,7 @@ EndSub:
             Try
 
                 sEchoMsg = msThreadID & _T("接受連線", "") & ":" & sClientIP
-                RaiseEvent Notify(sEchoMsg)
+                RaiseEvent NotifyEvent(sEchoMsg)
             Catch ex As Exception
                 Call WriteErr(ex, msThreadID & "Connect DB Error", msErrFile)
                 GoTo NextLoop
@@ -572,10 +572,10 @@ EndSub:
                         If Mid(sResult, 11, 2) <> "00" Then
                             sTemp = msThreadID & ":Get=>" & sTemp1
                             Call WriteLog(sTemp, msLogFile)
-                            RaiseEvent Notify(sTemp)
+                            RaiseEvent NotifyEvent(sTemp)
 
                             sTemp = msThreadID & ":Send=>" & sResult
-                            RaiseEvent Notify(sTemp)
+                            RaiseEvent NotifyEvent(sTemp)
                         Else
                             sTemp = msThreadID & ":Send OK."
                             Call WriteLog(sTemp, msLogFile)

@@ -736,10 +736,10 @@ Again:
         If oi.OrderTime = "" Then
             mvDesc = bmBase._T("點單時間有問題", "") & oi.OrderPID
             bmBase.WriteLog(mvDesc, msLogFile)
-            RaiseEvent Notify(mvDesc)
+            RaiseEvent NotifyEvent(mvDesc)
         Else
             mvDesc = "ORDER:" & oi.OrderPID & "," & oi.OrderTime
-            RaiseEvent Notify(mvDesc)
+            RaiseEvent NotifyEvent(mvDesc)
         End If
 
         ' 00000000 is the success reply. All rejections above use other codes and return before

@@ -380,6 +380,28 @@ Public Class CServMO
     Dim oHandle(MAX_THREAD) As CClientHandle
     Dim miThreadCount As Integer
     Dim msCntStrMenu As String
+    Public Event NotifyEvent As CClientHandle.NotifyEventHandler
+
+    ''' <summary>
+    ''' Listens on the INI's PortNo and starts ThreadCount handlers, each accepting clients on its
+    ''' own background thread; their messages are passed on through NotifyEvent.
+    ''' </summary>
+    Sub StartServ()
+        miPortNo = Val(getIni("PARAM", "PortNo"))
+        miThreadCount = Val(getIni("PARAM", "ThreadCount"))
+        msUTF8MODE = UCase(getIni("PARAM", "UTF8MODE"))
+        msCntStr = gCntStr
+        msCntStrMenu = getIni("PARAM", "GCNTMENU")
+        sockServer = New TcpListener(Net.IPAddress.Any, miPortNo)
+        sockServer.Start()
+        For i As Integer = 0 To miThreadCount - 1
+            oHandle(i) = New CClientHandle(sockServer, miPortNo, "T" & (i + 1), msCntStr, msCntStrMenu, msUTF8MODE)
+            AddHandler oHandle(i).NotifyEvent, Sub(psMessage As String) RaiseEvent NotifyEvent(psMessage)
+            tHandle(i) = New Thread(AddressOf oHandle(i).RunHandle) With {.IsBackground = True}
+            tHandle(i).Start()
+        Next
+    End Sub
+
     Sub StopServ()
         Dim i As Integer
         Try

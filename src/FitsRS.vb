@@ -149,6 +149,15 @@ Public Class FitsRS
         End Get
     End Property
 
+    ''' <summary>
+    ''' The field's text by name, as Item.
+    ''' </summary>
+    ReadOnly Property Value(ByVal psFieldName As String) As String
+        Get
+            Return Item(psFieldName)
+        End Get
+    End Property
+
     Public ReadOnly Property IsNull As Boolean Implements IRecordSetBase.IsNull
         Get
             ' Every member that checks IsNull logs here each time the recordset is missing.

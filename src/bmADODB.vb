@@ -18,6 +18,13 @@ Module bmADODB
     Public gDFlag, gUFlag, gAFlag, gPFlag, gQFlag As Object
 
     Public gAPID As String
+    Public gGetDate As String = ""
+    Public gQuotDateChar As String = ""
+    Public gGrpID As String = ""
+    Public gUserPwd As String = ""
+    Public gIDMENUCNTSTR As String = ""
+    Public gIDMENUTitle As String = ""
+    Public gWorkDir As String = ""
 
     ' x100000-05 check db size function combined with access limit
     Public Function CheckDBSizeMB(Optional piMaxDBSize As Integer = 1024, Optional pCnt As Connection = Nothing) As Object
@@ -63,7 +70,7 @@ L1:
         Dim Rst As Recordset
         TableExists = False
         If pCnt Is Nothing Then Exit Function
-        If pCnt.IsOpen = False Then GoTo L0
+        If pCnt.State <> ObjectStateEnum.adStateOpen Then GoTo L0
         vSQL = "Select count(*) from " & pvTableName
         vSQL = vSQL & " Where 1 <> 1 "
         Rst = pCnt.Execute(vSQL)

@@ -1021,4 +1021,45 @@ L1:
         Resume Next
     End Sub
 
+    '--------------------------------------------------------------------
+    ' EscSetSpace: 設定行高及字間距 on a handle from EP_Open.
+    ' Line height ESC 3 70 and character spacing FS S 0 1 + ESC SP 1, the values the slips send
+    ' elsewhere (frmTM88.13.vb:226,286, frmTM88.15.vb:237,267), built by EPSON_TM.
+    ' The handle says the route: 0 is an IP printer (EP_Open buffers its bytes in mbaEP_Buf until
+    ' EP_Close), a handle that answers GetCommTimeouts is a COM/LPT port, any other is a spooler job.
+    '--------------------------------------------------------------------
+    Public Sub EscSetSpace(phPrinter As IntPtr)
+        Dim pbBytes() As Byte
+        Dim lpCommTimeouts As COMMTIMEOUTS
+        Dim i As Integer
+
+        On Error GoTo L1
+
+        pbBytes = Add_Array(BCMD_SetLineSpace(70), BCMD_SetCharSpace(1))
+        If phPrinter = IntPtr.Zero Then
+            i = mbaEP_Buf.Length
+            ReDim Preserve mbaEP_Buf(i + pbBytes.Length - 1)
+            pbBytes.CopyTo(mbaEP_Buf, i)
+        ElseIf GetCommTimeouts(phPrinter, lpCommTimeouts) Then
+            PortPut(phPrinter, pbBytes)
+        Else
+            EscP_Bytes(phPrinter, pbBytes)
+        End If
+L0:
+        On Error Resume Next
+        Exit Sub
+
+L1:
+        Call ErrorProc("EscSetSpace")
+        Resume L0
+    End Sub
+
+    '--------------------------------------------------------------------
+    ' EP_SetSpace: 設定行高及字間距 (the same bytes as EscSetSpace) through EP_Put, which knows from
+    ' the printer name whether it is a COM/LPT port, an IP printer or a spooler printer.
+    '--------------------------------------------------------------------
+    Public Function EP_SetSpace(psPrinter As String, piPtr As IntPtr) As Boolean
+        Return EP_Put(psPrinter, piPtr, Add_Array(BCMD_SetLineSpace(70), BCMD_SetCharSpace(1)))
+    End Function
+
 End Module

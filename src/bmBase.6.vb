@@ -7,6 +7,28 @@ Partial Module bmBase
     Public gERRFile As String
     Public gCalendar As String
     Public gDateSep As String
+    Public gINIFile As String
+    Public LLID As String = ""
+    Public gCustName As String
+    Public gCorpName As String
+    Public gLogoFile As String
+    Public gAmtFmt As String = "#,##0"
+    Public gUserID As String = ""
+    Public vMsg As String
+    Public gPOSID As String = ""
+    ' Print settings of frmTM88 (xxPARAM keys of the same names without the "gv").
+    Public gvNoByDate As String = "", gvHideTimeMark As String = "", gvCustApp As String = ""
+    Public gvCustCheckType As String = "", gvDeductAmtCap As String = "", gvInputCardType As String = ""
+    Public gvInputServID As String = "", gvCalAmtMode As String = "", gvKPFontSize As String = ""
+    Public gvKPPrintItemCode As String = "", gvKPPrintPrice As String = ""
+    Public gvKPSplitS1item As String = "", gvKPSplitS2item As String = "", gvHideCheckNo As String = ""
+    Public gsBatchKey As String = ""
+    ' The bytes buffered for an IP printer between EP_Open and EP_Close.
+    Public mbaEP_Buf As Byte()
+    Public Const ESC As String = ChrW(27), FS As String = ChrW(28), GS As String = ChrW(29)
+    Public Const NUL As String = ChrW(0), vbFS As String = ChrW(28)
+    Public Const CR As Char = ChrW(13), LF As Char = ChrW(10)
+    Public Const DLE As Byte = 16, EOT As Byte = 4
 
     Public Function DateDisp(ByVal pDate As Date, _
        Optional ByVal psDispFmt As String = "") As String

@@ -156,7 +156,7 @@ PrintNoSeq:
             Else
                 If GetNextXXNo("O", gvNoByDate, mvPrintSNo, sWK, Nothing) = False Then
                     vErr = _T("點單編號錯誤", "") & ":" & gvNoByDate
-                    WriteAPLog(App.EXEName, "GetNextXXNo", vErr, Nothing)
+                    WriteAPLog(App.EXEName, "GetNextXXNo", vErr)
                     mvPrintSNo = "0"
                 End If
 

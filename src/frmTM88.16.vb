@@ -225,13 +225,13 @@ Partial Public Class frmTM88
                     ' never reaches the slip.
                     If goFC.GetNextXXNo("O", gvNoByDate, msOrderSerno, msSerno) = False Then
                         lsMsg = _T("點單自動跳號錯誤", "") & ":" & gvNoByDate
-                        bmADODB.WriteAPLog(App.EXEName, "GetNextXXNo", lsMsg, Nothing)
+                        bmADODB.WriteAPLog(App.EXEName, "GetNextXXNo", lsMsg)
                         msOrderSerno = 0
                     End If
                 Else
                     If poFC.GetNextXXNo("O", gvNoByDate, msOrderSerno, msSerno) = False Then
                         lsMsg = _T("點單自動跳號錯誤", "") & ":" & gvNoByDate
-                        bmADODB.WriteAPLog(App.EXEName, "GetNextXXNo", lsMsg, Nothing)
+                        bmADODB.WriteAPLog(App.EXEName, "GetNextXXNo", lsMsg)
                         msOrderSerno = 0
                     End If
                 End If

@@ -164,13 +164,13 @@ Partial Public Class frmTM88
                 If poFC Is Nothing Then
                     If goFC.GetNextXXNo("O", gvNoByDate, lvBKOrderNoByDate, lvPrintMsg) = False Then
                         lvMsg = _T("點單自動跳號錯誤", "") & ":" & gvNoByDate
-                        WriteAPLog(App.EXEName, "GetNextXXNo", lvMsg, Nothing)
+                        WriteAPLog(App.EXEName, "GetNextXXNo", lvMsg)
                         lvBKOrderNoByDate = 0
                     End If
                 Else
                     If poFC.GetNextXXNo("O", gvNoByDate, lvBKOrderNoByDate, lvPrintMsg) = False Then
                         lvMsg = _T("點單自動跳號錯誤", "") & ":" & gvNoByDate
-                        WriteAPLog(App.EXEName, "GetNextXXNo", lvMsg, Nothing)
+                        WriteAPLog(App.EXEName, "GetNextXXNo", lvMsg)
                         lvBKOrderNoByDate = 0
                     End If
                 End If

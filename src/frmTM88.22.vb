@@ -281,7 +281,7 @@ Partial Public Class frmTM88
                 If miKPortTopMargin > 0 Then
                     .CurrentY = miKPortTopMargin
                 End If
-                .TextAlign = taLeftTop
+                .TextAlign = VSPrinter8Lib.TextAlignSettings.taLeftTop
                 '20121227 ..ADD CPrinter (RED)
 
                 If vSlipRed = "Y" _
@@ -370,7 +370,7 @@ Partial Public Class frmTM88
                 'Print line for begin
                 .DrawLine(.MarginLeft, .CurrentY, mvWidth, .CurrentY)
                 .FontName = "Arial"
-                .TableBorder = tbNone
+                .TableBorder = VSPrinter8Lib.TableBorderSettings.tbNone
 
                 Select Case KPortFORM
                     Case "ORDER"
@@ -395,8 +395,8 @@ Partial Public Class frmTM88
 
             Select Case KPortFORM
                 Case "ORDER"
-                    vsp.TableBorder = tbNone
-                    vsp.TextAlign = taLeftTop
+                    vsp.TableBorder = VSPrinter8Lib.TableBorderSettings.tbNone
+                    vsp.TextAlign = VSPrinter8Lib.TextAlignSettings.taLeftTop
                     vsp.FontSize = 13
                     vsp.FontBold = False
                     ' Only ORDER sets new body columns. The other forms keep the vColumn set for
@@ -404,13 +404,13 @@ Partial Public Class frmTM88
                     vColumn = "2170|^570|^910"
 
                 Case "KPAlertQty"
-                    vsp.TableBorder = tbNone
-                    vsp.TextAlign = taLeftTop
+                    vsp.TableBorder = VSPrinter8Lib.TableBorderSettings.tbNone
+                    vsp.TextAlign = VSPrinter8Lib.TextAlignSettings.taLeftTop
                     vsp.FontSize = gvKPFontSize
                     vsp.FontBold = True
                 Case Else
-                    vsp.TableBorder = tbNone
-                    vsp.TextAlign = taLeftTop
+                    vsp.TableBorder = VSPrinter8Lib.TableBorderSettings.tbNone
+                    vsp.TextAlign = VSPrinter8Lib.TextAlignSettings.taLeftTop
                     vsp.FontSize = gvKPFontSize
                     vsp.FontBold = False
             End Select
@@ -773,7 +773,7 @@ NextItem:
             vsp.SpaceBefore = 100
             vsp.FontName = _T("細明體")
             vsp.FontSize = 12
-            vsp.TextAlign = taLeftTop
+            vsp.TextAlign = VSPrinter8Lib.TextAlignSettings.taLeftTop
             If ValFS(vo.CustTotal & "") > 0 Then
                 vStr = _T("人數: ") & vo.CustTotal
             Else

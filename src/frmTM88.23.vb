@@ -399,5 +399,93 @@ Err_Rtn:
         Resume Next
     End Function
 
+    '--------------------------------------------------------------------
+    '   $PROC: PrintKPortRed
+    '	$DESC: Print 紅色 KPort Item Line (退菜/快上/外帶/RED 部門)
+    ' The slip of PrintKPortShortSize in its red mode (mvChkPrintKPItemRED = "Y", which also
+    ' colours PrintKPortTKSlip); the form's own setting is put back afterwards.
+    '--------------------------------------------------------------------
+    Public Function PrintKPortRed(ByRef pRST As FitsRS, ByVal pvPrintSNo As String, ByVal pvSplitCount As Integer, ByVal pvCustTotal As Integer, ByVal pvKPName As String) As Object
+        Dim vRedBak As String = mvChkPrintKPItemRED
+        mvChkPrintKPItemRED = "Y"
+        Try
+            PrintKPortRed = PrintKPortShortSize(pRST, pvPrintSNo, pvSplitCount, pvCustTotal, pvKPName)
+        Finally
+            mvChkPrintKPItemRED = vRedBak
+        End Try
+    End Function
+
+    '--------------------------------------------------------------------
+    '   $PROC: getMainPayType
+    '	$DESC: PayAmt1~4 的付款名稱 (xxCODE CodeType PayType)
+    ' The PayType codes other than the mixed code "X", in Code order, name the slots by position:
+    ' the first labels PayAmt1, the second PayAmt2 and so on. A slot with no code keeps what the
+    ' caller passed in.
+    '--------------------------------------------------------------------
+    Public Sub getMainPayType(ByRef pvPayName1 As String, ByRef pvPayName2 As String, ByRef pvPayName3 As String, ByRef pvPayName4 As String)
+        On Error GoTo Err_Rtn
+        Dim vSQL As String
+        Dim vRST As FitsRS
+        Dim vName() As String = {pvPayName1, pvPayName2, pvPayName3, pvPayName4}
+        Dim i As Integer
+
+        vSQL = "Select Code, Dscp FROM xxCODE"
+        vSQL = vSQL & " WHERE upper(CodeType) = 'PAYTYPE'"
+        vSQL = vSQL & "   AND Code <> 'X'"
+        vSQL = vSQL & " Order By Code"
+        vRST = goFC.Execute(vSQL, 0)
+        i = 0
+        Do While vRST.EOF = False And i < 4
+            vName(i) = vRST("Dscp") & ""
+            i = i + 1
+            vRST.MoveNext()
+        Loop
+        pvPayName1 = vName(0)
+        pvPayName2 = vName(1)
+        pvPayName3 = vName(2)
+        pvPayName4 = vName(3)
+Exit_Rtn:
+        On Error Resume Next
+        Exit Sub
+
+Err_Rtn:
+        Call bmBase.ErrorSave("getMainPayType", "")
+        Resume Exit_Rtn
+    End Sub
+
+    '--------------------------------------------------------------------
+    '   $PROC: GetTxnLog_VCard
+    '	$DESC: 帳單的儲值卡交易 (TxnLog_VCard), by VIP number and check number
+    ' The latest transaction of the card on the bill: TxnName (抵扣, 加值, 加點, 扣點, ...沖正),
+    ' CardAmt the balance (or points) before it, Balance after it, TxnNo and Remark.
+    ' False when the bill has no card transaction.
+    '--------------------------------------------------------------------
+    Public Function GetTxnLog_VCard(ByVal pvVIPNo As String, ByVal pvCheckNo As String, ByRef pvTxnName As String, ByRef pvCardAmt As Decimal, ByRef pvBalance As Decimal, ByRef pvTxnNo As String, ByRef pvRemark As String) As Boolean
+        On Error GoTo Err_Rtn
+        Dim vCmd As New ADODB.Command
+        Dim vRST As FitsRS
+        GetTxnLog_VCard = False
+
+        vCmd.ActiveConnection = gCnt
+        vCmd.CommandText = "Select * FROM TxnLog_VCard WHERE VIPNo = ? AND CheckNo = ? Order By FileDate Desc, TxnNo Desc"
+        vCmd.Parameters.Append(vCmd.CreateParameter("VIPNo", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 30, pvVIPNo))
+        vCmd.Parameters.Append(vCmd.CreateParameter("CheckNo", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 30, pvCheckNo))
+        vRST = New FitsRS(vCmd.Execute(), "", False)
+        If vRST.EOF Then GoTo Exit_Rtn
+
+        pvTxnName = vRST("TxnName") & ""
+        pvCardAmt = bmBase.ValFS(vRST("CardAmt") & "")
+        pvBalance = bmBase.ValFS(vRST("Balance") & "")
+        pvTxnNo = vRST("TxnNo") & ""
+        pvRemark = vRST("Remark") & ""
+        GetTxnLog_VCard = True
+Exit_Rtn:
+        On Error Resume Next
+        Exit Function
+
+Err_Rtn:
+        Call bmBase.ErrorSave("GetTxnLog_VCard", "")
+        Resume Exit_Rtn
+    End Function
 
 End Class

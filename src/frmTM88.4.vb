@@ -285,7 +285,7 @@ ShowError:
         If oRSh.EOF Then
             sResult = _T("查不到訂單資料:" & psOrderNo, "")
             WriteAPLog(App.EXEName, _
-                       "Print_PO", sResult, Nothing)
+                       "Print_PO", sResult)
             GoTo EndProc
         End If
 

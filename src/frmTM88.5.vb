@@ -11,7 +11,7 @@ Partial Public Class frmTM88
     ''' </summary>
     Public Function PrintCheck_K650(ByVal pvCheckNo As String, ByVal pvChangeMsg As String, Optional ByVal psComPort As String = "COM2", Optional ByVal psAVMErrorMsg As String = "") As Object
         On Error GoTo L7
-        Dim RS As FitsADODB.FitsRS, RSI As FitsADODB.FitsRS, RSH As FitsADODB.FitsRS
+        Dim RS As FitsRS, RSI As FitsRS, RSH As FitsRS
         Dim SQL As String = "", KPName As String, OrderPID As String, s As String, GList As String = "", vWXOrderNo As String = ""
         Dim COMMPort As String, OpenOK As Boolean, hPort As IntPtr = IntPtr.Zero
         Dim TStr As String, QtyTotal As Integer, ItemRec As Integer, NTAmt As Integer, BTypeRec As String, PayType As String, vSxSDate As String

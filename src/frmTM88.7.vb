@@ -186,7 +186,7 @@ Partial Public Class frmTM88
                 ' If numbering fails, it is logged and the slip prints with number "0".
                 If Not GetNextXXNo("O", gvNoByDate, mvPrintSNo, asPrt, Nothing) Then
                     lsMsg = _T("點單編號錯誤", "") & ":" & gvNoByDate
-                    WriteAPLog(App.EXEName, "GetNextXXNo", lsMsg, Nothing)
+                    WriteAPLog(App.EXEName, "GetNextXXNo", lsMsg)
                     mvPrintSNo = "0"
                 End If
 

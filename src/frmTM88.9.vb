@@ -199,7 +199,7 @@ Partial Public Class frmTM88
                 ' only when the recordset comes back empty.
                 vSQL = vSQL & " WHERE i.RefCheckNo = " & QuotStr(pvCheckNo, False)
                 vSQL = vSQL & "   AND i.Price >= 0 "
-                rs = gCnt.Execute(vSQL)
+                rs = New FitsRS(gCnt.Execute(vSQL))
                 If Not rs.EOF Then vQty = Val(rs("Qty") & "")
 
                 'Print Check Amt.

@@ -226,7 +226,6 @@ Partial Public Class frmTM88
     Dim mvKPAlertQty As Object
     Dim mvKPLongSize As Object
     Dim mvTblPreFix As Object
-    Private Const PASSTHROUGH = &H13
     ''' <summary>
     ''' Prints the takeaway number slip to psPrinter. Any error is logged through ErrorSave and
     ''' execution resumes at the next statement, so later steps still run after a failed one.
@@ -327,15 +326,15 @@ L1:
             GoTo L0
         End If
         ' ESC @ resets the printer so earlier modes do not carry into this slip.
-        vLineMsg = Chr(ESC) + "@"
+        vLineMsg = ESC + "@"
         EP_Put(psPrinter, vPOut, vLineMsg)
         DoEvents()
         If Not goFC.GetParamValue("MPOUrl", vUrl) Then vUrl = "http://192.168.1.101:3030/index.html"
         vPassCode = pvLorraTixPassCode
         vHRemark = pvHRemark '"OT=10"
-        vLineMsg = Chr(ESC) + "a" + Chr(1)  'Font Center
+        vLineMsg = ESC + "a" + Chr(1)  'Font Center
         EP_Put(psPrinter, vPOut, vLineMsg)
-        vLineMsg = Chr(ESC) + "!0" 'Font B雙倍大小
+        vLineMsg = ESC + "!0" 'Font B雙倍大小
         EP_Put(psPrinter, vPOut, vLineMsg)
         ' FS ! sets the print mode for double-byte characters. 12 is 4 + 8, the double-width and
         ' double-height bits.
@@ -356,7 +355,7 @@ L1:
         EP_Put(psPrinter, vPOut, vBuffer1)
         vLineMsg = vbLf
         EP_Put(psPrinter, vPOut, vLineMsg)
-        vLineMsg = Chr(ESC) + "!" + Chr(0)  'Font A
+        vLineMsg = ESC + "!" + Chr(0)  'Font A
         EP_Put(psPrinter, vPOut, vLineMsg)
         vLineMsg = Chr(28) + "!" + Chr(0)  'Font A
         EP_Put(psPrinter, vPOut, vLineMsg)
@@ -368,7 +367,7 @@ L1:
         End If
         ' Resetting at the end leaves the printer in default centre, font and size modes for the
         ' next job.
-        vLineMsg = Chr(ESC) + "@"  '/*** Initialize Printer ***/
+        vLineMsg = ESC + "@"  '/*** Initialize Printer ***/
         EP_Put(psPrinter, vPOut, vLineMsg)
         Pause(0.1) 'After short delay, in case usb cable is unplugged
 L0:
@@ -431,7 +430,7 @@ L1:
             WriteLog(vLineMsg)
             GoTo L0
         End If
-        vLineMsg = Chr(ESC) + "@"
+        vLineMsg = ESC + "@"
         EP_Put(psPrinter, vPOut, vLineMsg)
         ' String.Replace is case-sensitive even under Option Compare Text, so only the exact
         ' "HTTP:" is lowered.
@@ -441,9 +440,9 @@ L1:
         ' vPassCode holds the MPO_PrintOpenMsg text here, printed under the scan prompt. The
         ' passcode sent in the URL is pvLorraTixPassCode.
         If Not goFC.GetParamValue("MPO_PrintOpenMsg", vPassCode) Then vPassCode = ""
-        vLineMsg = Chr(ESC) + "a" + Chr(1)  'Font Center
+        vLineMsg = ESC + "a" + Chr(1)  'Font Center
         EP_Put(psPrinter, vPOut, vLineMsg)
-        vLineMsg = Chr(ESC) + "!0" 'Font B雙倍大小
+        vLineMsg = ESC + "!0" 'Font B雙倍大小
         EP_Put(psPrinter, vPOut, vLineMsg)
         vLineMsg = Chr(28) + "!" + Chr(12)  'Font B雙倍大小
         EP_Put(psPrinter, vPOut, vLineMsg)
@@ -459,7 +458,7 @@ L1:
         EP_Put(psPrinter, vPOut, vBuffer1)
         vLineMsg = vbLf
         EP_Put(psPrinter, vPOut, vLineMsg)
-        vLineMsg = Chr(ESC) + "!" + Chr(0)  'Font A
+        vLineMsg = ESC + "!" + Chr(0)  'Font A
         EP_Put(psPrinter, vPOut, vLineMsg)
         vLineMsg = Chr(28) + "!" + Chr(0)  'Font A
         EP_Put(psPrinter, vPOut, vLineMsg)
@@ -483,10 +482,10 @@ L1:
             Next
         End If
         ' ESC d 4 feeds four lines so the printed text clears the cutter before the cut.
-        vLineMsg = Chr(ESC) + "d" + Chr(4)
+        vLineMsg = ESC + "d" + Chr(4)
         EP_Put(psPrinter, vPOut, vLineMsg)
         ' GS V 1 performs a partial cut.
-        vLineMsg = Chr(GS) + "V" + Chr(1)
+        vLineMsg = GS + "V" + Chr(1)
         EP_Put(psPrinter, vPOut, vLineMsg)
 L0:
         On Error Resume Next
