@@ -112,10 +112,11 @@ Partial Public Class CClientHandle
                 sOrderNo = sArrData(1)
                 '取消訂單
                 sSql = "update po_h set status = '已取消' "
-                sSql = sSql & " where OrderNo like " & QuotStr(sOrderNo & "-", False)
+                sSql = sSql & " where OrderNo like " & QuotStr(sOrderNo & "%", False)
                 If sShipdate <> "" Then
                     sSql = sSql & " And ShipDate = " & QuotStr(sShipdate, False)
                 End If
+                Me.mCnt.Execute(sSql)
 
                 sMsg = "訂單取消:" & sOrderNo & "/" & sShipdate
                 WriteLog(sMsg, Me.msLogFile)
@@ -190,10 +191,10 @@ Partial Public Class CClientHandle
         If Not rsTmp.EOF Then
             If sOrderType = "MT" Then
                 '刪除以前的訂單
-                sSql = "Delete PO_H Where OrderNo = " & QuotStr(sOrderNo, False)
+                sSql = "Delete From PO_H Where OrderNo = " & QuotStr(sOrderNo, False)
                 Me.mCnt.Execute(sSql)
 
-                sSql = "Delete PO_I Where OrderNo = " & QuotStr(sOrderNo, False)
+                sSql = "Delete From PO_I Where OrderNo = " & QuotStr(sOrderNo, False)
                 Me.mCnt.Execute(sSql)
 
                 sNotify = "APP重複轉入訂單號, 舊訂單資料刪除 " & sOrderNo
@@ -389,7 +390,7 @@ Partial Public Class CClientHandle
         '如果是MT, 需要增加更新時間
         If sOrderType = "MT" Then
             ' MT orders get the same timestamp on the header and all item lines.
-            sDate = Format(Now(), "yy-MM-dd hh:mm:ss")
+            sDate = Format(Now(), "yyyy-MM-dd HH:mm:ss")
             sSql = "Update PO_H Set UpdDate = "
             sSql = sSql & QuotStr(sDate, False)
             sSql = sSql & " Where OrderNo = " & QuotStr(sOrderNo, False)

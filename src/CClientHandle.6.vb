@@ -517,11 +517,11 @@ Again:
             End If
             StrSql = StrSql & " Where rno = " & mvRno
 
-            mCnt.Execute(StrSql)
         End If
         '--------------- UPD Time *END
         mCnt.BeginTrans()
         AutoTrans = True
+        If Not AutoAddNo Then mCnt.Execute(StrSql)   ' the header's amount rolls back with the lines
         If AutoAddNo Then
             If oh.AddNew(mCnt) = False Then
                 mvDesc = "MsgOrderB_Add_OrderH fail:" & mvOrderPID

@@ -73,7 +73,7 @@ Partial Public Class CClientHandle
                 .CurrentY = .CurrentY + 300
                 .Paragraph = "      ...<< " & pvOrderPID & " >>..."
                 .FontName = "control"
-                .Text = "C"
+                .CtlText = "C"
                 .TextColor = System.Drawing.Color.Black
                 .EndDoc()
             End If
@@ -158,7 +158,7 @@ ErrorHandler:
                 .CurrentY = .CurrentY + 300
                 .Paragraph = "      ...<< " & pvOrderPID & " >>..."
                 .FontName = "control"
-                .Text = "C"
+                .CtlText = "C"
                 .TextColor = System.Drawing.Color.Black
                 .EndDoc()
             End If
@@ -173,7 +173,7 @@ ErrorHandler:
     End Sub
 
     Private Function MsgSelect(ByVal psAPID As String, ByVal psCmdType As String, _
-                         ByVal psCmdVer As String, ByVal psCmd As String) As String
+                         ByVal psCmdVer As String, ByVal psCmd As String, ByVal ParamArray pvArgs() As Object) As String
         Dim lvRSH As ADODB.Recordset
         Dim lvAOrgClose As Boolean
         Dim lvCnt As ADODB.Connection
@@ -202,7 +202,7 @@ ErrorHandler:
             Else
                 lvCnt = mCnt
             End If
-            lvRSH = lvCnt.Execute(psCmd, lvRecordCnt)
+            If pvArgs.Length = 0 Then lvRSH = lvCnt.Execute(psCmd, lvRecordCnt) Else lvRSH = CmdExecute(lvCnt, psCmd, pvArgs)
 
             If Left(psCmdVer, 1) = "1" Then lvAOrgClose = True   '2009.04.06
             lvRecordCnt = 0

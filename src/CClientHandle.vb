@@ -56,7 +56,7 @@ Partial Public Class CClientHandle
         ElseIf ConnectADO(msCntStrMenu, lvCnt, 7) = False Then
             sErr = _T("連接權限資料庫失敗", "")
         Else
-            rs = lvCnt.Execute("Select UserPwd From ID_User Where UserID = " & QuotStr(aCmd(0), False))
+            rs = CmdExecute(lvCnt, "Select UserPwd From ID_User Where UserID = ?", aCmd(0))
             If rs.EOF Then
                 sErr = _T("查無此使用者", "") & ":" & aCmd(0)
             ElseIf Trim(rs.Fields("UserPwd").Value & "") <> IDCryptB(aCmd(1)) Then
@@ -80,8 +80,7 @@ ErrorHandler:
     Private Function MsgGetUser(ByVal psAPID As String, ByVal psCmdType As String, ByVal psCmdVer As String, ByVal psCmd As String) As String
         Dim sUserID As String, sRet As String, sErr As String
         sUserID = Split(psCmd, vbTab)(0)
-        sRet = MsgSelect(psAPID, psCmdType, Left(psCmdVer, 1) & "4", _
-                         "Select * From ID_User Where UserID = " & QuotStr(sUserID, False))
+        sRet = MsgSelect(psAPID, psCmdType, Left(psCmdVer, 1) & "4", "Select * From ID_User Where UserID = ?", sUserID)
         ' 有資料時 MsgSelect 回 APID SELECT 00 000000 ... ;RECORD_n, 查無資料時沒有 ;RECORD_
         If InStr(sRet, ";RECORD_") > 0 And Right(sRet, 9) <> ";RECORD_0" Then
             Return psAPID & psCmdType & Mid(sRet, 11)
@@ -96,19 +95,20 @@ ErrorHandler:
     Private Function MsgKPFire(ByVal psAPID As String, ByVal psCmdType As String, ByVal psCmdVer As String, ByVal psCmd As String, ByRef pSock As System.Net.Sockets.NetworkStream) As String
         On Error GoTo ErrorHandler
         Dim aCmd() As String, v As String
-        Dim sRNo As String = "", sErr As String = "", sKPort As String
+        Dim sRNo As String = "", sErr As String = "", sKPort As String, lRNo As New List(Of Object)
         Dim rs As ADODB.Recordset
         aCmd = Split(psCmd, vbTab)
         For Each v In Split(aCmd(1), ",")
             If Trim(v) = "" Then Continue For
             If sRNo <> "" Then sRNo &= ","
             sRNo &= CLng(Val(v))
+            lRNo.Add(CLng(Val(v)))
         Next
         If sRNo = "" Then
             sErr = _T("沒有催菜品項", "")
             GoTo PartExit
         End If
-        rs = mCnt.Execute("Select Distinct KPort From OrderI Where OPDate is null And KPort <> '' And RNo in ( " & sRNo & " )")
+        rs = CmdExecute(mCnt, "Select Distinct KPort From OrderI Where OPDate is null And KPort <> '' And RNo in ( " & String.Join(",", lRNo.Select(Function(x) "?")) & " )", lRNo.ToArray())
         If rs.EOF Then
             sErr = _T("查不到催菜品項", "") & ":" & sRNo
             GoTo PartExit
@@ -220,5 +220,16 @@ ErrorHandler:
         WriteLog(psCmd, msLogFile)
         GoTo PartExit
         Resume Next
+    End Function
+
+    ' 以參數執行 SQL: 每個 ? 依序取 pvArgs 的值 (字串為 adVarChar, 其他為 adInteger)
+    Private Function CmdExecute(ByVal pCnt As ADODB.Connection, ByVal psSql As String, ByVal ParamArray pvArgs() As Object) As ADODB.Recordset
+        Dim cmd As New ADODB.Command
+        cmd.ActiveConnection = pCnt
+        cmd.CommandText = psSql
+        For Each v As Object In pvArgs
+            cmd.Parameters.Append(cmd.CreateParameter("p", If(TypeOf v Is String, ADODB.DataTypeEnum.adVarChar, ADODB.DataTypeEnum.adInteger), ADODB.ParameterDirectionEnum.adParamInput, 200, v))
+        Next
+        Return cmd.Execute()
     End Function
 End Class

@@ -444,6 +444,8 @@ Partial Public Class frmTM88
         Else
             mvHideTimeMark = UCase(mvHideTimeMark)
         End If
+        gvHideTimeMark = mvHideTimeMark
+        gvCustApp = goFC.Param("CustApp", "")
 
         If Not goFC.GetParamValue("PrintCheckNoTime", mvPrintCheckNoTime) Then
             mvPrintCheckNoTime = "N"
@@ -480,6 +482,9 @@ Partial Public Class frmTM88
         Else
             msPrintCheckInvHead = UCase(msPrintCheckInvHead)
         End If
+        gvDeductAmtCap = goFC.Param("DeductAmtCap", "")
+        gvInputCardType = goFC.Param("InputCardType", "")
+        gvCustCheckType = goFC.Param("CustCheckType", "")
 
         mvPrintPackFontSize = 14
         If goFC.GetParamValue("PrintPackFontSize", strVal) Then

@@ -858,6 +858,7 @@ Next2:
 		PortPut(ILPT0, vLineTotal)
 		vLineTotal = Chr(29) & "V" & Chr(1)
 		PortPut(ILPT0, vLineTotal)
+		TM_LPTCheck = True
 		
 ExitProc:
 		On Error Resume Next

@@ -429,7 +429,7 @@ Partial Public Class frmTM88
                 vSQL = vSQL & "   AND Left(i.ItemName, 1) <> '^' "
                 vSQL = vSQL & " Group by i.StoreID, i.TypeNO, mi.ItemNo, i.ItemName , i.ItemType , i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark"
                 vSQL = vSQL & " Order By i.StoreID, i.TypeNO, mi.ItemNo, i.ItemName , i.ItemType , i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark"
-                iRs = FitsDB.goFC.Execute(vSQL)
+                iRs = FitsDB.goFC.ExecuteSet(vSQL)
             ElseIf mvSortByType = "G" Then '20190606加
                 vSQL = "Select i.StoreID, i.ItemName , i.ItemType ,  i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark , Sum(Qty) as Qty , sum(Amt) as Amt "
                 vSQL = vSQL & " From ORDERI i "
@@ -440,7 +440,7 @@ Partial Public Class frmTM88
                 vSQL = vSQL & "   AND Left(i.ItemName, 1) <> '^' "
                 vSQL = vSQL & " Group by i.StoreID, i.ItemName , i.ItemType , i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark"
                 vSQL = vSQL & " Order By i.StoreID, i.ItemName , i.ItemType , i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark"
-                iRs = FitsDB.goFC.Execute(vSQL)
+                iRs = FitsDB.goFC.ExecuteSet(vSQL)
             ElseIf mvSortByType = "S" Then
                 vSQL = "Select i.StoreID, i.TypeNo, mi.ItemNo, i.ItemName , i.ItemType ,  i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark , Qty , Amt "
                 vSQL = vSQL & " From ORDERI i Left Join MenuItem mi "
@@ -451,7 +451,7 @@ Partial Public Class frmTM88
                 vSQL = vSQL & "   AND i.KPort = " & QuotStr(pvKPort)
                 vSQL = vSQL & "   AND Left(i.ItemName, 1) <> '^' "
                 vSQL = vSQL & " Order By i.StoreID, i.TypeNO, mi.ItemNo, i.ItemName , i.ItemType , i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark"
-                iRs = FitsDB.goFC.Execute(vSQL)
+                iRs = FitsDB.goFC.ExecuteSet(vSQL)
             ElseIf mvSortByType = "T" Then
                 vSQL = "Select i.* "
                 vSQL = vSQL & " From ORDERI i  "
@@ -461,7 +461,7 @@ Partial Public Class frmTM88
                 vSQL = vSQL & "   AND i.KPort = " & QuotStr(pvKPort)
                 vSQL = vSQL & "   AND Left(i.ItemName, 1) <> '^' "
                 vSQL = vSQL & " Order By i.TypeNo, i.StoreID, i.ListNo"
-                iRs = FitsDB.goFC.Execute(vSQL)
+                iRs = FitsDB.goFC.ExecuteSet(vSQL)
             End If
 
             mvListNO = 0
@@ -844,7 +844,7 @@ PrintItem:
 
 
             'Add KSMark
-            vKSCount = ""
+            vKSCount = "0"
             vKSeqNo = ""
 
             If mvSortByType = "ITEM" Then '2016新增
@@ -858,7 +858,7 @@ PrintItem:
                 vSQL = vSQL & "   AND Left(i.ItemName, 1) <> '^' "
                 vSQL = vSQL & " Group by i.StoreID, i.OrderUserID, i.OrderTime , i.TypeNO, mi.ItemNo, i.ItemName , i.ItemType , i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark"
                 vSQL = vSQL & " Order By i.StoreID, i.OrderUserID, i.OrderTime , i.TypeNO, mi.ItemNo, i.ItemName , i.ItemType , i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark"
-                iRs = FitsDB.goFC.Execute(vSQL)
+                iRs = FitsDB.goFC.ExecuteSet(vSQL)
                 Do While Not iRs.EOF
                     vKSCount = vKSCount + 1
                     vClass = iRs("RefKPType") & ""
@@ -888,6 +888,7 @@ PrintItem:
                             vCrsNo = RightFS(pvKPort, 4)
                             vAUTO = RightFS(gvNoByDate, 6) & "KS"
                         End If
+                        vKSeqNo = "0"   ' passed ByRef as an Integer: "" or "補.." would not convert
                         If FitsDB.goFC.GetNextXXNo(vCrsNo, vAUTO, vKSeqNo, mvAuto) = False Then
                             vKSeqNo = 0
                         End If
@@ -971,7 +972,7 @@ NextItemRow:
                     vSQL = vSQL & "   AND KPort = " & QuotStr(pvKPort)
                     vSQL = vSQL & "   AND Left(ItemName, 1) <> '^' "
                     vSQL = vSQL & "   ORDER BY ListNO"
-                    iRs = FitsDB.goFC.Execute(vSQL)
+                    iRs = FitsDB.goFC.ExecuteSet(vSQL)
                 End If
                 iRs.MoveFirst()
                 Do While Not iRs.EOF
@@ -1026,6 +1027,7 @@ NextItemRow:
                             vCrsNo = RightFS(pvKPort, 4)
                             vAUTO = RightFS(gvNoByDate, 6) & "KS"
                         End If
+                        vKSeqNo = "0"   ' passed ByRef as an Integer: "" or "補.." would not convert
                         If FitsDB.goFC.GetNextXXNo(vCrsNo, vAUTO, vKSeqNo, mvAuto) = False Then
                             vKSeqNo = 0
                         End If

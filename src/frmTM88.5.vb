@@ -150,7 +150,7 @@ Partial Public Class frmTM88
             InvHead2 = ""
             InvHead3 = ""
             InvSuffix = ""
-            s = ""
+            s = msPrintCheckInvHead
             If s = "Y" Then
                 If FitsDB.goFC.GetParamValue("InvHead0", InvHead0) Then
                     InvHead0 = UCase(InvHead0)

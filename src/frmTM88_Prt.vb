@@ -877,6 +877,7 @@ Skip_PrintItem_None:
             Call getMainPayType(vPayName1, vPayName2, vPayName3, vPayName4)
             vMsg = "  ("
             EP_Put(vCPrinter, vPortHnd, vMsg)
+            vMsg = ""
             If vCashAmt <> 0 Then
                 vMsg = vMsg & _T("現金", "") & ":" & Format(vCashAmt, gAmtFmt) & " "
             End If
@@ -899,6 +900,7 @@ Skip_PrintItem_None:
             Call getMainPayType(vPayName1, vPayName2, vPayName3, vPayName4)
             vMsg = "  ("
             EP_Put(vCPrinter, vPortHnd, vMsg)
+            vMsg = ""
             If vCashAmt <> 0 Then
                 vMsg = vMsg & _T("現金", "") & ":" & Format(vCashAmt, gAmtFmt) & " "
             End If
