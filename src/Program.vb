@@ -32,6 +32,7 @@ Module Program
         gPOSID = getIni("PARAM", "POSID")
         gUserID = GetSetting("SYS", "ID", "UserID", "")
         If Not GetParamValue("OPDATE", gOPDate) Then gOPDate = Format(Now, gCalendar)
+        gvNoByDate = Format(If(IsDate(gOPDate), CVDate(gOPDate), Now), "yyyyMMdd")   ' the slips' numbering key (NoBy), as the server's
         Return True
     End Function
 

@@ -654,7 +654,8 @@ Partial Class fmANumKey
         Me.Margin = New System.Windows.Forms.Padding(4)
         Me.MinimizeBox = False
         Me.Name = "fmANumKey"
-        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
+        ' Manual: RBottomForm in Load places the form (Mono centers a CenterScreen form after Load).
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
         Me.Text = "fmANumKey"
         Me.pnlBottom.ResumeLayout(False)
         Me.pnlMain.ResumeLayout(False)

@@ -147,24 +147,24 @@ Partial Public Class frmTM88
             End If
         End If
 PrintNoSeq:
-        Dim sWK As String
+        Dim sWK As String, iSNo As Integer
         If pvOrderTime = "" Then '----補印時
             mvPrintSNo = _T("補印明細", "")
         Else
             If vOrderDate <> "" Then
                 mvPrintSNo = _T("補印明細", "")
             Else
-                If GetNextXXNo("O", gvNoByDate, mvPrintSNo, sWK, Nothing) = False Then
+                If GetNextXXNo("O", gvNoByDate, iSNo, sWK, Nothing) = False Then
                     vErr = _T("點單編號錯誤", "") & ":" & gvNoByDate
                     WriteAPLog(App.EXEName, "GetNextXXNo", vErr)
-                    mvPrintSNo = "0"
+                    iSNo = 0
                 End If
 
                 Select Case gvHideTimeMark
                     Case "Y"
-                        mvPrintSNo = "ON" & Mid(Format(mvPrintSNo, "0000"), 3, 2)
+                        mvPrintSNo = "ON" & Mid(Format(iSNo, "0000"), 3, 2)
                     Case Else
-                        mvPrintSNo = Format(mvPrintSNo, "0000")
+                        mvPrintSNo = Format(iSNo, "0000")
                 End Select
             End If
         End If
@@ -441,7 +441,7 @@ PayorderCopy:
                 EP_Put(pvPrinter, mhPrinter, sTmp & vbNewLine)      '立即印
 
                 If msPrintOrderListAll = "Y" Then
-                    iSvcTime = Int(((dTotalAmt - dNSAmt) * 10 / 100) + 0.5)
+                    iSvcTime = Int(((dTotalAmt - dNSAmt) * Val(mvServiceRate) / 100) + 0.5)
                     sTmp = "  " & _T("服務費", "") & ": " & Format(iSvcTime, gAmtFmt) & _T("元", "")
                     EP_Put(pvPrinter, mhPrinter, sTmp & vbNewLine)
 

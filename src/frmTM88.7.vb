@@ -11,7 +11,7 @@ Partial Public Class frmTM88
         Dim ioEP As IntPtr
         Dim loRs As FitsRS
         Dim lsMsg As String = ""
-        Dim asPrt As String = ""
+        Dim asPrt As String = "", liSNo As Integer
         Dim lcUserID As Object
 
         Dim lsRemark As Object
@@ -184,19 +184,19 @@ Partial Public Class frmTM88
                 mvPrintSNo = _T("補印明細", "")
             Else
                 ' If numbering fails, it is logged and the slip prints with number "0".
-                If Not GetNextXXNo("O", gvNoByDate, mvPrintSNo, asPrt, Nothing) Then
+                If Not GetNextXXNo("O", gvNoByDate, liSNo, asPrt, Nothing) Then
                     lsMsg = _T("點單編號錯誤", "") & ":" & gvNoByDate
                     WriteAPLog(App.EXEName, "GetNextXXNo", lsMsg)
-                    mvPrintSNo = "0"
+                    liSNo = 0
                 End If
 
                 Select Case gvHideTimeMark
                     Case "Y"
                         ' With the time mark hidden, only the last two digits are kept: 123
                         ' becomes "0123" and prints as "ON23".
-                        mvPrintSNo = "ON" & Mid(Format(mvPrintSNo, "0000"), 3, 2)
+                        mvPrintSNo = "ON" & Mid(Format(liSNo, "0000"), 3, 2)
                     Case Else
-                        mvPrintSNo = Format(mvPrintSNo, "0000")
+                        mvPrintSNo = Format(liSNo, "0000")
                 End Select
             End If
 GoNewCode:

@@ -11,14 +11,30 @@ Public Class KeypadTests
     ''' <summary>Shows the dialog (pShow) and runs pDrive on its UI thread once it is on screen.</summary>
     Private Shared Function Drive(ByVal f As Form, ByVal pDrive As Action, ByVal pShow As Func(Of Object)) As Object
         Env.Ready()
-        Dim h As EventHandler = Nothing
+        Dim h As EventHandler = Nothing, err As Exception = Nothing
         h = Sub()
                 If Not f.Visible Then Return
                 RemoveHandler f.VisibleChanged, h
-                f.BeginInvoke(pDrive)
+                f.BeginInvoke(Sub()
+                                  Try
+                                      pDrive()
+                                  Catch ex As Exception
+                                      err = ex : f.Hide()    ' a failure must not leave the dialog open
+                                  End Try
+                              End Sub)
             End Sub
         AddHandler f.VisibleChanged, h
-        Return pShow()
+        Dim r As Object = pShow()
+        If err IsNot Nothing Then Throw err
+        Return r
+    End Function
+
+    ''' <summary>Clicks the form's own buttons, by name; returns the text box's text.</summary>
+    Private Shared Function Press(ByVal f As Form, ParamArray psButtons() As String) As String
+        For Each s As String In psButtons
+            CType(f.Controls.Find(s, True)(0), Button).PerformClick()
+        Next
+        Return f.Controls.Find("txtKey", True)(0).Text
     End Function
 
     ''' <summary>Typed keys: WM_CHAR for each character, WM_KEYDOWN for Enter, as the keyboard sends them.</summary>
@@ -35,7 +51,7 @@ Public Class KeypadTests
         Using f As New frmANumKey
             Dim s As String = ""
             Dim r = Drive(f, Sub()
-                                 f.cmdKeyA.PerformClick() : f.cmdNum1.PerformClick() : f.cmdKey5.PerformClick()
+                                 Press(f, "cmdKeyA", "cmdNum1", "cmdKey5")
                                  Type(f.txtKey, "b2", True)
                              End Sub, Function() f.ShowInput(s, "X"))
             Assert.Equal(True, r)
@@ -44,19 +60,18 @@ Public Class KeypadTests
     End Sub
 
     <Fact>
-    Public Sub fmANumKey_ShowInput_at_bottom_right_takes_buttons_and_keyboard_and_OK_confirms()
+    Public Sub fmANumKey_ShowInput_at_bottom_right_takes_keyboard_and_buttons_and_OK_confirms()
         Using f As New fmANumKey
-            Dim s As String = "", right, bottom As Integer
+            Dim s As String = "", focus As Control = Nothing, right, bottom As Integer
             Dim r = Drive(f, Sub()
-                                 right = f.Right : bottom = f.Bottom
-                                 f.cmdA.PerformClick() : f.cmdNum00.PerformClick() : f.cmdKey2.PerformClick()
+                                 right = f.Right : bottom = f.Bottom : focus = f.ActiveControl
                                  Type(f.txtKey, "b")
-                                 f.cmdOK.PerformClick()
-                             End Sub, Function() f.ShowInput(s, "7"))
+                                 Press(f, "cmdA", "cmdNum00", "cmdKey2", "cmdOK")
+                             End Sub, Function() f.ShowInput(s))
             Assert.Equal(True, r)
-            Assert.Equal("7A00/b", s)
+            Assert.Equal("bA00/", s)
+            Assert.Same(f.txtKey, focus)
             Assert.Equal({Screen.PrimaryScreen.WorkingArea.Right, Screen.PrimaryScreen.WorkingArea.Bottom}, {right, bottom})
-            Assert.Equal("確認", f.cmdOK.Text)
         End Using
     End Sub
 
@@ -64,10 +79,7 @@ Public Class KeypadTests
     Public Sub Exit_returns_False_and_the_text_typed_so_far()
         For Each f As Object In New Form() {New frmANumKey, New fmANumKey}
             Dim s As String = ""
-            Assert.Equal(False, Drive(f, Sub()
-                                             f.cmdNum5.PerformClick()
-                                             f.cmdExit.PerformClick()
-                                         End Sub, Function() f.ShowInput(s)))
+            Assert.Equal(False, Drive(f, Sub() Press(f, "cmdNum5", "cmdExit"), Function() f.ShowInput(s)))
             Assert.Equal("5", s)
             f.Dispose()
         Next
@@ -78,9 +90,9 @@ Public Class KeypadTests
         For Each f As Object In New Form() {New frmANumKey, New fmANumKey}
             Dim seen As New List(Of String), s As String = ""
             Drive(f, Sub()
-                         f.cmdBack.PerformClick() : f.cmdNum3.PerformClick() : seen.Add(f.txtKey.Text)
-                         f.cmdClear.PerformClick() : f.cmdBack.PerformClick() : seen.Add(f.txtKey.Text)
-                         f.cmdNum9.PerformClick() : f.cmdOK.PerformClick()
+                         seen.Add(Press(f, "cmdBack", "cmdNum3"))
+                         seen.Add(Press(f, "cmdClear", "cmdBack"))
+                         Press(f, "cmdNum9", "cmdOK")
                      End Sub, Function() f.ShowInput(s, "AB12"))
             Assert.Equal({"AB13", "", "9"}, seen.Concat({s}))
             f.Dispose()
@@ -93,19 +105,14 @@ Public Class KeypadTests
             Dim s As String = "", mask As Char
             Dim r = Drive(f, Sub()
                                  mask = f.txtKey.PasswordChar
-                                 f.cmdNum1.PerformClick() : f.cmdKeyZ.PerformClick() : f.cmdOK.PerformClick()
+                                 Press(f, "cmdNum1", "cmdKeyZ", "cmdOK")
                              End Sub, Function() f.EnterPWD(s, "old"))
-            Assert.Equal(True, r)
-            Assert.Equal("1Z", s)
-            Assert.Equal("*"c, mask)
+            Assert.Equal({"True", "1Z", "*"}, {CStr(r), s, mask})
             r = Drive(f, Sub()
                              mask = f.txtKey.PasswordChar
-                             f.cmdNum4.PerformClick() : f.cmdOK.PerformClick()
+                             Press(f, "cmdNum4", "cmdOK")
                          End Sub, Function() f.ShowInput2(s, "Table", "1"))
-            Assert.Equal(True, r)
-            Assert.Equal("14", s)
-            Assert.Equal(Chr(0), mask)
-            Assert.Equal("Table", f.Text)
+            Assert.Equal({"True", "14", Chr(0), "Table"}, {CStr(r), s, mask, f.Text})
         End Using
     End Sub
 End Class

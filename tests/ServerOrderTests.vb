@@ -2,7 +2,6 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Text
-Imports System.Text.RegularExpressions
 
 ''' <summary>The handhelds' table and order commands (CClientHandle) against PostgreSQL.</summary>
 <Collection("LorraTix")>
