@@ -16,7 +16,8 @@ Partial Module bmBase
     Public gUserID As String = ""
     Public vMsg As String
     Public gPOSID As String = ""
-    ' Print settings of frmTM88 (xxPARAM keys of the same names without the "gv").
+    ' Print settings of frmTM88: initForm loads them from the xxPARAM keys of the same names without
+    ' the "gv"; gvNoByDate, the slips' numbering key, is the operating day (InitProgram).
     Public gvNoByDate As String = "", gvHideTimeMark As String = "", gvCustApp As String = ""
     Public gvCustCheckType As String = "", gvDeductAmtCap As String = "", gvInputCardType As String = ""
     Public gvInputServID As String = "", gvCalAmtMode As String = "", gvKPFontSize As String = ""

@@ -413,6 +413,7 @@ Partial Public Class frmTM88
 
             End If
         End If
+        gvKPFontSize = goFC.Param("KPFontSize", miKPListFontSize)
 
         ' Preview and the abort window are switched off so output goes straight to the printer
         ' without a preview or cancel dialog.
@@ -485,6 +486,13 @@ Partial Public Class frmTM88
         gvDeductAmtCap = goFC.Param("DeductAmtCap", "")
         gvInputCardType = goFC.Param("InputCardType", "")
         gvCustCheckType = goFC.Param("CustCheckType", "")
+        gvInputServID = UCase(goFC.Param("InputServID", ""))
+        gvCalAmtMode = goFC.Param("CalAmtMode", "")
+        gvHideCheckNo = UCase(goFC.Param("HideCheckNo", ""))
+        gvKPPrintItemCode = UCase(goFC.Param("KPPrintItemCode", ""))
+        gvKPPrintPrice = UCase(goFC.Param("KPPrintPrice", ""))
+        gvKPSplitS1item = UCase(goFC.Param("KPSplitS1item", ""))
+        gvKPSplitS2item = UCase(goFC.Param("KPSplitS2item", ""))
 
         mvPrintPackFontSize = 14
         If goFC.GetParamValue("PrintPackFontSize", strVal) Then

@@ -128,6 +128,17 @@ Public Class KitchenTests
     End Sub
 
     <Fact>
+    Public Sub PrintKPort_strips_show_prices_with_xxPARAM_KPPrintPrice()
+        NewOrder("KT11-1", 1, "1", Noodles, Rice)
+        Assert.DoesNotContain("牛肉麵(150)", KPort("KT11-1", "KTQ", "N", "Y")(0))
+        NewOrder("KT11-1", 1, "1", Noodles, Rice)
+        WithParam("KPPrintPrice", "y", Sub() Assert.StartsWith("K1-", KPort("KT11-1", "KTQ", "N", "Y")(0)))
+        Dim docs = Env.Printed("KTQ")
+        Assert.Contains("牛肉麵(150)", docs(0))
+        Assert.Contains("炒飯(120)", docs(1))
+    End Sub
+
+    <Fact>
     Public Sub PrintKPort_reprints_marked_strips_with_their_mark_and_keeps_it()
         NewOrder("KT7-1", 1, "1", Noodles, Rice)
         Assert.Equal(2, KPort("KT7-1", "KTR", "N", "Y").Count)
