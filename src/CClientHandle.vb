@@ -221,15 +221,4 @@ ErrorHandler:
         GoTo PartExit
         Resume Next
     End Function
-
-    ' 以參數執行 SQL: 每個 ? 依序取 pvArgs 的值 (字串為 adVarChar, 其他為 adInteger)
-    Private Function CmdExecute(ByVal pCnt As ADODB.Connection, ByVal psSql As String, ByVal ParamArray pvArgs() As Object) As ADODB.Recordset
-        Dim cmd As New ADODB.Command
-        cmd.ActiveConnection = pCnt
-        cmd.CommandText = psSql
-        For Each v As Object In pvArgs
-            cmd.Parameters.Append(cmd.CreateParameter("p", If(TypeOf v Is String, ADODB.DataTypeEnum.adVarChar, ADODB.DataTypeEnum.adInteger), ADODB.ParameterDirectionEnum.adParamInput, 200, v))
-        Next
-        Return cmd.Execute()
-    End Function
 End Class

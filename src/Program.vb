@@ -53,11 +53,7 @@ Module Program
                 mSlip.PrintOrderS1(sAry(0), sAry(1), "")
                 Exit Sub
             End If
-            Dim cmd As New ADODB.Command, rs As ADODB.Recordset
-            cmd.ActiveConnection = gCnt
-            cmd.CommandText = "SELECT DISTINCT OrderTime FROM ORDERI WHERE OrderPID = ? AND OPDate Is Null ORDER BY OrderTime"
-            cmd.Parameters.Append(cmd.CreateParameter("pid", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 30, sAry(0)))
-            rs = cmd.Execute()
+            Dim rs As ADODB.Recordset = CmdExecute(gCnt, "SELECT DISTINCT OrderTime FROM ORDERI WHERE OrderPID = ? AND OPDate Is Null ORDER BY OrderTime", sAry(0))
             Do While Not rs.EOF
                 mSlip.PrintOrderS1(sAry(0), rs.Fields(0).Value & "", "")
                 rs.MoveNext()

@@ -462,15 +462,10 @@ Err_Rtn:
     '--------------------------------------------------------------------
     Public Function GetTxnLog_VCard(ByVal pvVIPNo As String, ByVal pvCheckNo As String, ByRef pvTxnName As String, ByRef pvCardAmt As Decimal, ByRef pvBalance As Decimal, ByRef pvTxnNo As String, ByRef pvRemark As String) As Boolean
         On Error GoTo Err_Rtn
-        Dim vCmd As New ADODB.Command
         Dim vRST As FitsRS
         GetTxnLog_VCard = False
 
-        vCmd.ActiveConnection = gCnt
-        vCmd.CommandText = "Select * FROM TxnLog_VCard WHERE VIPNo = ? AND CheckNo = ? Order By FileDate Desc, TxnNo Desc"
-        vCmd.Parameters.Append(vCmd.CreateParameter("VIPNo", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 30, pvVIPNo))
-        vCmd.Parameters.Append(vCmd.CreateParameter("CheckNo", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 30, pvCheckNo))
-        vRST = New FitsRS(vCmd.Execute(), "", False)
+        vRST = New FitsRS(CmdExecute(gCnt, "Select * FROM TxnLog_VCard WHERE VIPNo = ? AND CheckNo = ? Order By FileDate Desc, TxnNo Desc", pvVIPNo, pvCheckNo), "", False)
         If vRST.EOF Then GoTo Exit_Rtn
 
         pvTxnName = vRST("TxnName") & ""
