@@ -175,6 +175,25 @@ Public Class OrderSlipTests
     End Sub
 
     <Fact>
+    Public Sub Pre_order_sent_to_the_started_server_lands_as_a_slip()
+        SaveSetting("AP7", "KP", "CPrinter", PRN)
+        Dim T As String = vbTab
+        Dim r As String = Env.Send("PORDER", "ADD" & T & "OSPO2" & T & "MPO" & T & "Mr Wu" & T & "0912" & T & T & T & T & "2026/12/20" & T & "12:00" & T & "0" & T &
+                                   ";1" & T & "Roast Duck" & T & T & "480" & T & "1" & T & "480" & New String(vbTab(0), 8) &
+                                   ";1" & T & "Rice" & T & T & "20" & T & "2" & T & "40" & New String(vbTab(0), 8))
+        Assert.Equal("TESTPORDER00000000OSPO2", r)
+        For i As Integer = 1 To 50
+            If Env.Printed(PRN).Count > 0 Then Exit For
+            Threading.Thread.Sleep(200)
+        Next
+        Dim s As String = Env.Printed(PRN).First()
+        Env.Sql("DELETE FROM po_h WHERE orderno = 'OSPO2'; DELETE FROM po_i WHERE orderno = 'OSPO2'")
+        Assert.Contains("訂單編號:OSPO2", s)
+        Assert.Contains("Roast Duck | 480 | 1", s)
+        Assert.Contains("Rice | 20 | 2", s)
+    End Sub
+
+    <Fact>
     Public Sub Order_sent_to_the_started_server_lands_as_a_slip()
         Env.Sql("DELETE FROM orderi WHERE tblname = 'OS9'; DELETE FROM orderh WHERE tblname = 'OS9'; DELETE FROM tblinfo WHERE tblname = 'OS9'")
         Env.Sql("INSERT INTO tblinfo (tblname, areano, tblno) VALUES ('OS9', 1, '9')")
