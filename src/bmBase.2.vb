@@ -50,7 +50,7 @@ Partial Module bmBase
         lsCommand = ESC & "@"
         PortPut(lhComm, lsCommand)
         Pause(0.1)
-        lsCommand = DLE & EOT & Chr(1)
+        lsCommand = Chr(DLE) & Chr(EOT) & Chr(1)
         PortPut(lhComm, lsCommand)
         PortRead(lhComm, lbDataToRead, 3, 0)
 
