@@ -20,11 +20,17 @@ Friend Module StubSpool
         Return IO.Path.Combine(SpoolFolder(), lsName)
     End Function
 
-    ''' <summary>A new file name in the printer's folder, in the order documents were printed.</summary>
-    Public Function NewDocFile(psPrinter As String, psExt As String) As String
+    ''' <summary>
+    ''' A printed document as a new file in the printer's folder, named in the order documents were
+    ''' printed. It is written beside the folder first, so the file appears whole.
+    ''' </summary>
+    Public Sub WriteDoc(psPrinter As String, psExt As String, pbData() As Byte)
         Dim lsDir As String = PrinterFolder(psPrinter)
         IO.Directory.CreateDirectory(lsDir)
         Dim n As Integer = Threading.Interlocked.Increment(miSeq)
-        Return IO.Path.Combine(lsDir, Format(Now, "yyyyMMddHHmmssfff") & "_" & Format(n, "0000") & psExt)
-    End Function
+        Dim lsName As String = Format(Now, "yyyyMMddHHmmssfff") & "_" & Format(n, "0000") & "_" & Process.GetCurrentProcess().Id & psExt
+        Dim lsTmp As String = IO.Path.Combine(SpoolFolder(), "~" & lsName)
+        IO.File.WriteAllBytes(lsTmp, pbData)
+        IO.File.Move(lsTmp, IO.Path.Combine(lsDir, lsName))
+    End Sub
 End Module

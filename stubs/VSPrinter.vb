@@ -1,7 +1,7 @@
 ' Stand-in for ComponentOne VSPrinter 8 (ActiveX printer control AxVSPrinter8Lib.AxVSPrinter and
 ' the VSPrinter8Lib enums). It acts as a printer driver: from StartDoc to EndDoc it collects the
 ' document as plain text, and EndDoc writes it as one UTF-8 file (no BOM, each line ending in LF)
-' named by StubSpool.NewDocFile(Device, ".txt") into the folder of the printer named by Device.
+' named by StubSpool.WriteDoc(Device, ".txt", …) into the folder of the printer named by Device.
 ' Text rules, one document line each:
 '   Paragraph = s     s ends the current line (text left by CtlText comes first on the same line).
 '   CtlText = s       s continues the current line; every vbCrLf (or lone CR / LF) in s ends a line.
@@ -103,7 +103,7 @@ Namespace Global.AxVSPrinter8Lib
         ''' <summary>Writes the last finished document to the current Device.</summary>
         Public Sub PrintDoc()
             If mLastDoc Is Nothing Then Exit Sub
-            IO.File.WriteAllText(StubSpool.NewDocFile(Device, ".txt"), mLastDoc, New System.Text.UTF8Encoding(False))
+            StubSpool.WriteDoc(Device, ".txt", New System.Text.UTF8Encoding(False).GetBytes(mLastDoc))
         End Sub
 
         Public Property CtlText As String

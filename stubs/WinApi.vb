@@ -149,7 +149,7 @@ Partial Module bmBase
             lsName = moDevName(h.ToInt32)
         End SyncLock
         If loDoc.Length > 0 OrElse Not pbSkipEmpty Then
-            File.WriteAllBytes(StubSpool.NewDocFile(lsName, ".prn"), loDoc.ToArray)
+            StubSpool.WriteDoc(lsName, ".prn", loDoc.ToArray)
         End If
         Return True
     End Function
