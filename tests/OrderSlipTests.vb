@@ -46,6 +46,15 @@ Public Class OrderSlipTests
         GetType(LorraTix.Program).GetField("mSlip", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, New LorraTix.frmTM88)
     End Sub
 
+    ''' <summary>The documents on the printer once the started server has printed one (10 s at most).</summary>
+    Private Shared Function Landed() As List(Of String)
+        For i As Integer = 1 To 50
+            If Env.Printed(PRN).Count > 0 Then Exit For
+            Threading.Thread.Sleep(200)
+        Next
+        Return Env.Printed(PRN)
+    End Function
+
     Private Shared Sub Route(psPrinter As String, ps58mm As String, psESC As String)
         SaveSetting("AP7", "KP", "OrderPrinter", psPrinter)
         SaveSetting("AP7", "KP", "PrintOrder58mm", ps58mm)
@@ -182,11 +191,7 @@ Public Class OrderSlipTests
                                    ";1" & T & "Roast Duck" & T & T & "480" & T & "1" & T & "480" & New String(vbTab(0), 8) &
                                    ";1" & T & "Rice" & T & T & "20" & T & "2" & T & "40" & New String(vbTab(0), 8))
         Assert.Equal("TESTPORDER00000000OSPO2", r)
-        For i As Integer = 1 To 50
-            If Env.Printed(PRN).Count > 0 Then Exit For
-            Threading.Thread.Sleep(200)
-        Next
-        Dim s As String = Env.Printed(PRN).First()
+        Dim s As String = Landed().First()
         Env.Sql("DELETE FROM po_h WHERE orderno = 'OSPO2'; DELETE FROM po_i WHERE orderno = 'OSPO2'")
         Assert.Contains("訂單編號:OSPO2", s)
         Assert.Contains("Roast Duck | 480 | 1", s)
@@ -202,11 +207,7 @@ Public Class OrderSlipTests
         Dim r As String = Env.Send("ORDERB", String.Join(vbTab, {"", "", "OS9", "2", "380", "U1", "POS1"}) & ";" &
                                    String.Format(sItem, "Beef Noodle", 150, 300) & ";" & String.Format(sItem, "Green Tea", 40, 80))
         Assert.StartsWith("TESTORDERB00000000", r)
-        For i As Integer = 1 To 50
-            If Env.Printed(PRN).Count > 0 Then Exit For
-            Threading.Thread.Sleep(200)
-        Next
-        Dim s As String = Env.Printed(PRN).Single()
+        Dim s As String = Landed().Single()
         Assert.Contains("桌次: OS9-", s)
         Assert.Contains("Beef Noodle | 2 | 300", s)
         Assert.Contains("Green Tea | 2 | 80", s)
