@@ -211,6 +211,7 @@ ErrorHandler:
             lvRet = psAPID & "SELECT00" & Format(lvRecordCnt, "000000")
 
             If lvRSH.EOF Then
+                If Not lvCnt Is mCnt Then lvCnt.Close()
                 Return lvRet
             End If
 
@@ -291,6 +292,7 @@ ErrorHandler:
         End Try
 
         lvRet = lvRet & ";RECORD_" & lvRecordCnt
+        If Not lvCnt Is mCnt And Not lvCnt Is Nothing Then lvCnt.Close()
         Return lvRet
     End Function
 

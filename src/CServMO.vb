@@ -194,6 +194,8 @@ Partial Public Class CClientHandle
             WriteLog(msThreadID & "=>" & _T("無法執行:", "") & psCmd, msLogFile)
             sResp = psAPID & psCmdType & "99" & _T("無法執行:", "") & psCmd
             Return sResp
+        Finally
+            If Not cntSMenu Is Nothing Then cntSMenu.Close()
         End Try
         If iCnt > 0 Then
             t = Format(iCnt, "000000")

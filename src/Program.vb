@@ -42,22 +42,14 @@ Module Program
     End Sub
 
     ''' <summary>
-    ''' "ORDER:pid,time" prints that round's order slip and "ORDER:pid,LIST" every round's,
+    ''' "ORDER:pid,time" prints that round's order slip and "ORDER:pid,LIST" the whole order as a reprint,
     ''' "PO_NO:no" the pre-order, "OPNTBL&lt;table&gt;,&lt;pass code&gt;" the table's QR slip.
     ''' </summary>
     Sub PrintMessage(ByVal psMessage As String)
         Dim sAry() As String
         If psMessage.StartsWith("ORDER:") Then
             sAry = Split(Mid(psMessage, 7), ",")
-            If sAry(1) <> "LIST" Then
-                mSlip.PrintOrderS1(sAry(0), sAry(1), "")
-                Exit Sub
-            End If
-            Dim rs As ADODB.Recordset = CmdExecute(gCnt, "SELECT DISTINCT OrderTime FROM ORDERI WHERE OrderPID = ? AND OPDate Is Null ORDER BY OrderTime", sAry(0))
-            Do While Not rs.EOF
-                mSlip.PrintOrderS1(sAry(0), rs.Fields(0).Value & "", "")
-                rs.MoveNext()
-            Loop
+            mSlip.PrintOrderS1(sAry(0), If(sAry(1) = "LIST", "", sAry(1)), "")
         ElseIf psMessage.StartsWith("PO_NO:") Then
             mSlip.Print_PO(Mid(psMessage, 7))
         ElseIf psMessage.StartsWith("OPNTBL") Then

@@ -52,12 +52,12 @@ Partial Public Class frmTM88
         Dim lsOPDATE As String = ".00"
         Dim vPrinter As String = pvPrinter
         ' An empty printer argument falls back to the saved OrderPrinter setting. The installed
-        ' check (the spooler's printers) runs before routing, except for the ESC formats, which
-        ' also print to COM/LPT ports and IP printers.
+        ' check runs before routing, so every alternate format also receives a checked printer
+        ' name.
         If vPrinter = "" Then
             vPrinter = GetSetting("AP7", "KP", "OrderPrinter", "")
         End If
-        If IsPrinterInstalled(vPrinter) = False And GetSetting("AP7", "KP", "PrintOrderESC", "") <> "Y" Then
+        If IsPrinterInstalled(vPrinter) = False Then
             lsMsg = _T("PrintOrder印表機錯誤", "") & ":" & vPrinter
             bmBase.WriteLog(lsMsg)
             Exit Function

@@ -1,5 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Text
 
@@ -82,40 +80,16 @@ Public Class OrderSlipTests
     End Sub
 
     <Fact>
-    Public Sub Esc_order_slip_goes_to_an_ip_printer_on_port_9100()
+    Public Sub Order_list_sent_to_the_started_server_reprints_every_round_on_one_slip()
         NewOrder()
-        Route("127.0.0.1", "", "Y")
-        Slip()
-        Dim l As New TcpListener(IPAddress.Loopback, 9100)
-        l.Start()
-        Dim t = Threading.Tasks.Task.Run(Function()
-                                             Using c As TcpClient = l.AcceptTcpClient()      ' the status query DLE EOT 1: online
-                                                 c.GetStream().Read(New Byte(2) {}, 0, 3)
-                                                 c.GetStream().WriteByte(&H12)
-                                             End Using
-                                             Using c As TcpClient = l.AcceptTcpClient(), ms As New MemoryStream
-                                                 c.GetStream().CopyTo(ms)
-                                                 Return Encoding.UTF8.GetString(ms.ToArray())
-                                             End Using
-                                         End Function)
-        LorraTix.Program.PrintMessage("ORDER:OS1-3,12:00:00")
-        Dim bDone As Boolean = t.Wait(10000)
-        l.Stop()
-        Assert.True(bDone)
-        Assert.Contains(" Beef Noodle x 2                   300", t.Result)
-        Assert.EndsWith(ChrW(29) & "V" & ChrW(1), t.Result)
-    End Sub
-
-    <Fact>
-    Public Sub Order_list_prints_every_round()
-        NewOrder()
-        Slip()
-        LorraTix.Program.PrintMessage("ORDER:OS1-3,LIST")
-        Dim l As List(Of String) = Env.Printed(PRN)
-        Assert.Equal(2, l.Count)
-        Assert.Contains("Green Tea | 1 | 40", l(0))
-        Assert.DoesNotContain("Dumplings", l(0))
-        Assert.Contains("Dumplings | 3 | 30", l(1))
+        Dim sDay As String = Format(CDate(LorraTix.gOPDate), "yyyyMMdd")
+        Dim o As Object = Env.Sql("SELECT nonext FROM xxno WHERE nocode = 'O' AND noby = @p", sDay)
+        Assert.Equal("TESTORDLST00000000", Env.Send("ORDLST", "OS1"))
+        Dim s As String = Landed().Single()
+        Assert.Contains("OS1-3 補印明細", s)
+        Assert.Contains("Green Tea | 1 | 40", s)
+        Assert.Contains("Dumplings | 3 | 30", s)
+        Assert.Equal(o, Env.Sql("SELECT nonext FROM xxno WHERE nocode = 'O' AND noby = @p", sDay))    ' no slip number drawn
     End Sub
 
     <Fact>

@@ -119,6 +119,12 @@ Public Class ServerCommandTests
         Assert.Contains(T & "CMDU1" & T & "測試員" & T & "390033006E00" & T & "G1" & T, r)
         Assert.EndsWith(";RECORD_1", r)
         Assert.Contains(T & "CMDU2" & T & "別人" & T, Env.Send("GETUSR", "CMDU2" & T & "x"))
+        Const N As String = "SELECT count(*) FROM pg_stat_activity WHERE datname = current_database()"
+        Dim nOpen As Long = CLng(Env.Sql(N))
+        For i As Integer = 1 To 30     ' the rights database's connection is closed after each answer
+            Assert.StartsWith("TESTGETUSR00000000", Env.Send("GETUSR", "CMDU1"))
+        Next
+        Assert.True(CLng(Env.Sql(N)) <= nOpen)
     End Sub
 
     <Fact>

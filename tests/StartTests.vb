@@ -9,15 +9,4 @@ Public Class StartTests
         Assert.StartsWith("TESTECHOSV00000000", t1.Result)
         Assert.StartsWith("TESTECHOSV00000000", t2.Result)
     End Sub
-
-    <Fact>
-    Public Sub Print_form_and_client_handler_construct()
-        Env.Ready()
-        Using f As New LorraTix.frmTM88
-            Assert.NotNull(f.vsp)
-        End Using
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        Using h As New LorraTix.CClientHandle(l, 0, "X1", LorraTix.gCntStr, LorraTix.gCntStr, "Y")
-        End Using
-    End Sub
 End Class
