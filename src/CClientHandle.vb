@@ -100,10 +100,9 @@ ErrorHandler:
         aCmd = Split(psCmd, vbTab)
         For Each v In Split(aCmd(1), ",")
             If Trim(v) = "" Then Continue For
-            If sRNo <> "" Then sRNo &= ","
-            sRNo &= CLng(Val(v))
             lRNo.Add(CLng(Val(v)))
         Next
+        sRNo = String.Join(",", lRNo)
         If sRNo = "" Then
             sErr = _T("沒有催菜品項", "")
             GoTo PartExit

@@ -90,13 +90,6 @@ Namespace Global.ADODB
             End Get
         End Property
 
-        ' Not an ADO member: bmADODB.TableExists asks it.
-        Public ReadOnly Property IsOpen As Boolean
-            Get
-                Return State = ObjectStateEnum.adStateOpen
-            End Get
-        End Property
-
         Public ReadOnly Property Provider As String
             Get
                 Return Part("Provider")

@@ -53,6 +53,11 @@ Public Class OrderSlipTests
         Return Env.Printed(PRN)
     End Function
 
+    ''' <summary>The operating day's next order-slip number (xxNO "O"), Nothing before its first slip.</summary>
+    Private Shared Function NextSlipNo() As Object
+        Return Env.Sql("SELECT nonext FROM xxno WHERE nocode = 'O' AND noby = @p", Format(CDate(LorraTix.gOPDate), "yyyyMMdd"))
+    End Function
+
     Private Shared Sub Route(psPrinter As String, ps58mm As String, psESC As String)
         SaveSetting("AP7", "KP", "OrderPrinter", psPrinter)
         SaveSetting("AP7", "KP", "PrintOrder58mm", ps58mm)
@@ -82,14 +87,13 @@ Public Class OrderSlipTests
     <Fact>
     Public Sub Order_list_sent_to_the_started_server_reprints_every_round_on_one_slip()
         NewOrder()
-        Dim sDay As String = Format(CDate(LorraTix.gOPDate), "yyyyMMdd")
-        Dim o As Object = Env.Sql("SELECT nonext FROM xxno WHERE nocode = 'O' AND noby = @p", sDay)
+        Dim o As Object = NextSlipNo()
         Assert.Equal("TESTORDLST00000000", Env.Send("ORDLST", "OS1"))
         Dim s As String = Landed().Single()
         Assert.Contains("OS1-3 補印明細", s)
         Assert.Contains("Green Tea | 1 | 40", s)
         Assert.Contains("Dumplings | 3 | 30", s)
-        Assert.Equal(o, Env.Sql("SELECT nonext FROM xxno WHERE nocode = 'O' AND noby = @p", sDay))    ' no slip number drawn
+        Assert.Equal(o, NextSlipNo())    ' no slip number drawn
     End Sub
 
     <Fact>
@@ -129,8 +133,7 @@ Public Class OrderSlipTests
         NewOrder()
         Route(PRN, ps58mm, psESC)
         Slip("HideTimeMark", "Y")
-        Dim sDay As String = Format(CDate(LorraTix.gOPDate), "yyyyMMdd")
-        Dim n As Integer = CInt(If(Env.Sql("SELECT nonext FROM xxno WHERE nocode = 'O' AND noby = @p", sDay), 1))
+        Dim n As Integer = CInt(If(NextSlipNo(), 1))
         LorraTix.Program.PrintMessage("ORDER:OS1-3,12:00:00")
         LorraTix.Program.PrintMessage("ORDER:OS1-3,")
         LorraTix.Program.PrintMessage("ORDER:OS1-3,12:05:00")
@@ -139,7 +142,7 @@ Public Class OrderSlipTests
         Assert.Contains(psMark & Format(n, "0000").Substring(2), l(0))
         Assert.Contains("補印", l(1))
         Assert.Contains(psMark & Format(n + 1, "0000").Substring(2), l(2))
-        Assert.Equal(n + 2, CInt(Env.Sql("SELECT nonext FROM xxno WHERE nocode = 'O' AND noby = @p", sDay)))
+        Assert.Equal(n + 2, CInt(NextSlipNo()))
     End Sub
 
     ''' <summary>Listing every round charges the service rate on the printed rows that are not NS.</summary>
