@@ -104,6 +104,7 @@ Partial Public Class CClientHandle
                 sSoldOutItem &= mvItem
                 rs.MoveNext()
             Loop
+            rs.Close()
             If sSoldOutItem <> "" Then
                 sTMP = _T("以下品項暫停點餐", "") & ":" & sSoldOutItem
                 MsgOrderC1 = psAPID & psCmdType & "90000000" & sTMP
@@ -129,6 +130,7 @@ Partial Public Class CClientHandle
         vCustCount02 = 0
         vCustCount03 = 0
         vCustCount04 = 0
+        lc = Split(lsCmds(0), vbTab)
         If iUBC > 7 Then vCustCount01 = Val(lc(7))
         If iUBC >= 8 Then vCustCount02 = Val(lc(8))
         If iUBC >= 9 Then vCustCount03 = Val(lc(9))
@@ -146,12 +148,14 @@ Partial Public Class CClientHandle
         sTMP = sTMP & " Where  TblName = " & QuotStr(mvTblName, False)
         rs = Me.mCnt.Execute(sTMP)
         If rs.EOF Then
+            rs.Close()
             MsgOrderC1 = psAPID & psCmdType & "90000000" & _T("本桌號不存在", "")
             Exit Function
         Else
             sStatus = (rs.Fields(0).Value & "")
             sAreaNo = (rs.Fields(1).Value & "")
             sTblNo = (rs.Fields(2).Value & "")
+            rs.Close()
             If sStatus = "C" Then
                 sTMP = _T("桌號在結帳狀態:", "") & mvTblName
                 Call bmADODB.WriteAPLog("LorraTix", "MsgOrderC1", _T("本桌已在結帳狀態,不可點餐", ""), mCnt)
@@ -166,6 +170,7 @@ Partial Public Class CClientHandle
             sTMP = sTMP & " order by tblseq desc "
             rs = Me.mCnt.Execute(sTMP)
             If rs.EOF Then
+                rs.Close()
                 sTMP = mvTblName & _T("開新番", "")
                 WriteLog(sTMP)
                 If msOpenTableCheck = "Y" Then
@@ -199,9 +204,11 @@ Partial Public Class CClientHandle
                         & "   AND OrderPID = " & QuotStr(sOrderPID, False)
                     rs = Me.mCnt.Execute(sTMP)
                     If Not rs.EOF Then
+                        rs.Close()
                         sTMP = _T("自動編號重覆", "")
                         WriteLog(sTMP & ":" & sOrderPID, msLogFile)
                     Else
+                        rs.Close()
                         Exit Do
                     End If
                 Loop
@@ -233,6 +240,7 @@ Partial Public Class CClientHandle
                 vCheckNo = rs.Fields("CheckNo").Value & ""
                 sServID = rs.Fields("ServID").Value & ""
                 If vCheckNo <> "" And Len(vCheckNo) > 6 Then
+                    rs.Close()
                     sTMP = _T("桌號已出帳單, 無法點餐", "") & vCheckNo
                     WriteLog(sTMP)
                     MsgOrderC1 = psAPID & psCmdType _
@@ -247,12 +255,14 @@ Partial Public Class CClientHandle
                     ldTMP = CVDate(sTMP)
                     liCnt = DateDiff("n", ldTMP, Now)
                     If liCnt >= miMaxOrderTime Then
+                        rs.Close()
                         sTMP = _T("超過可點單時間", "")
                         WriteLog(sTMP & ":" & liCnt & "/" & miMaxOrderTime & ":" & sOrderPID)
                         MsgOrderC1 = psAPID & psCmdType & "91000000" & sTMP
                         Exit Function
                     End If
                 End If
+                rs.Close()
                 '不允許同一張單,同一秒下兩次
                 sTMP = "Select * From OrderI "
                 sTMP = sTMP & " Where opdate is null "
@@ -261,6 +271,7 @@ Partial Public Class CClientHandle
                 sTMP = sTMP & "   And OrderTime <= " & QuotStr(stmpOrderTime, False)
                 rs = Me.mCnt.Execute(sTMP)
                 If Not rs.EOF Then
+                    rs.Close()
                     sTMP = _T("不允許1秒內重覆點單", "") & sOrderPID
                     WriteLog(sTMP)
                     MsgOrderC1 = psAPID & psCmdType _
@@ -276,6 +287,7 @@ Partial Public Class CClientHandle
                 rs = Me.mCnt.Execute(sTMP)
                 If Not rs.EOF Then
                     sLastFileDate = (rs.Fields("FileDate").Value & "")
+                    rs.Close()
                     WriteLog("CheckLastOrderTime:" & sLastFileDate)
                     If sLastFileDate <> "" Then
                         liCnt = DateDiff(DateInterval.Minute, CVDate(sLastFileDate), Date.Now)
@@ -313,9 +325,9 @@ Partial Public Class CClientHandle
         '逐筆處理訂單內容
         For K = 1 To UBound(lsCmds)
             lb = False
-            J = J + 1
             lc = Split(lsCmds(K), vbTab)
             If UBound(lc) < 5 Then Continue For
+            J = J + 1
             mvItem = "[" & lc(2) & "]"
             mvQty = ValFS(lc(5))
 
@@ -354,6 +366,7 @@ Partial Public Class CClientHandle
                 If Not rs.EOF Then
                     liSQty = ValFS((rs.Fields(0).Value & ""))
                 End If
+                rs.Close()
                 '依客數檢查可點數量 (含目前要點數量)
                 If mvQty + liSQty > liCustMax Then
                     '數量不能超過客數
@@ -464,11 +477,11 @@ Partial Public Class CClientHandle
                 NewItem.ServType = _T("外帶", "")
             ElseIf InStr(1, NewItem.Remark, _T("外賣", ""), CompareMethod.Text) >= 1 Then
                 NewItem.ServType = _T("外帶", "")
-            ElseIf Val(NewOrder.AreaNo) >= 90 Then
+            ElseIf Val(sAreaNo) >= 90 Then
                 NewItem.ServType = _T("外帶", "")
 
             Else
-                Select Case bmBase.LeftFS(NewOrder.TblName, 2)
+                Select Case bmBase.LeftFS(mvTblName, 2)
                     Case _T("外帶", ""), _T("外送", "")
                         NewItem.ServType = "外帶"
                 End Select
@@ -513,6 +526,7 @@ Partial Public Class CClientHandle
 errHandle:
         On Error Resume Next
         If sTrans Then mCnt.RollbackTrans()
+        rs.Close()
         WriteLog("MsgOrderC1 Error!!", msLogFile)
         MsgOrderC1 = psAPID & psCmdType _
             & "99000000" & sTMP1
