@@ -113,10 +113,12 @@ EndSub:
         Call WriteLog(msThreadID & "=> " & sMsg, msLogFile)
 ResumeLabel:
         On Error Resume Next
+        If Not oSR Is Nothing Then oSR.Close()
 
         Exit Sub
 EndSub:
         Call ErrorProc("InitJPCode2")
+        mUnicodeMap.Clear()
         GoTo ResumeLabel
         Resume Next
 
@@ -335,6 +337,7 @@ EndSub:
         Dim iDataLength As Integer = 0
         Dim sClientIP As String = ""
         Dim nBytes As Integer
+        Dim iPending As Integer = 0
 
         Try
             If msUTF8MODE = "Y" Then
@@ -440,18 +443,24 @@ EndSub:
                 RaiseEvent NotifyEvent(sEchoMsg)
             Catch ex As Exception
                 Call WriteErr(ex, msThreadID & "Connect DB Error", msErrFile)
+                sockClient.Close()
                 GoTo NextLoop
             End Try
 
 
             Do
-                ' 全部緩衝區初始化為0
+                ' 緩衝區未使用部分初始化為0
 
-                System.Array.Clear(bReturnData, 0, bReturnData.Length)
+                System.Array.Clear(bReturnData, iPending, bReturnData.Length - iPending)
 
                 nBytes = 0
                 Try
-                    nBytes = pStream.Read(bReturnData, 0, bReturnData.Length)
+                    If iPending > 0 Then
+                        nBytes = iPending
+                        iPending = 0
+                    Else
+                        nBytes = pStream.Read(bReturnData, 0, bReturnData.Length)
+                    End If
                     If nBytes <= 0 Then
                         Call WriteLog(msThreadID & ":StreamSock Read Null, Exit DO/Close Socket i=" & CStr(nBytes), msLogFile)
                         Exit Do
@@ -481,6 +490,13 @@ EndSub:
                         System.Buffer.BlockCopy(bReturnData, 0, bytes, iDataLength, iEndIndex)
                     End If
                     iDataLength += iEndIndex
+
+                    iPending = nBytes - iEndIndex - 1
+                    If iPending > 0 Then
+                        Array.Copy(bReturnData, iEndIndex + 1, bReturnData, 0, iPending)
+                    Else
+                        iPending = 0
+                    End If
 
                     ' 全部資料匯總完成
 
@@ -597,6 +613,7 @@ EndSub:
             Loop
 
             iDataLength = 0
+            iPending = 0
             If nBytes <> 0 Then
                 Call WriteLog(msThreadID & ":stream Read loop error, Restart sockClient, i = " & CStr(nBytes), msLogFile)
             End If
@@ -631,7 +648,7 @@ NextLoop:
 
             If msUTF8MODE = "Y" Then
                 'UTF 8 編碼
-                ba = System.Text.Encoding.Convert(System.Text.Encoding.Default, System.Text.Encoding.UTF8, System.Text.Encoding.Default.GetBytes(psSendData))
+                ba = System.Text.Encoding.UTF8.GetBytes(psSendData)
             Else
                 'ANSI 編碼
                 ba = System.Text.Encoding.Convert(System.Text.Encoding.Default, System.Text.Encoding.Default, System.Text.Encoding.Default.GetBytes(psSendData))
