@@ -130,7 +130,7 @@ Module EPSON_TM
         BArray(2) = SH
         BArray(3) = FS
         BArray(4) = &H21
-        BArray(5) = SH
+        BArray(5) = SW
 
         BCMD_SetSHSW = BArray
     End Function
@@ -185,7 +185,7 @@ Module EPSON_TM
     Public Function BCMD_CutALL() As Byte()
         Dim BArray(3) As Byte
 
-        BArray(0) = ESC
+        BArray(0) = GS
         BArray(1) = &H56
         BArray(2) = &H41
         BArray(3) = 0
@@ -288,7 +288,7 @@ GetError:
         ReDim BArray(DataLen + 17)
         BArray(0) = GS
         BArray(1) = &H48
-        BArray(2) = 2  'Print Code Under the Barcode
+        BArray(2) = CodePostion  'Print Code Under the Barcode
         BArray(3) = GS
         BArray(4) = &H66
         BArray(5) = &H0
