@@ -49,6 +49,7 @@ Public Class FitsConnection
             msCntStr = psConnectionString
         End If
 
+        If Not mCnt Is Nothing AndAlso mCnt.State <> ObjectStateEnum.adStateClosed Then mCnt.Close()
         mCnt = New ADODB.Connection
         mCnt.ConnectionString = msCntStr
         mCnt.CursorLocation = CursorLocationEnum.adUseClient
@@ -62,7 +63,6 @@ Public Class FitsConnection
             Open = False
             Exit Function
         End Try
-        msCntStr = psConnectionString
         SetDBType(msCntStr)
         Return True
     End Function
@@ -134,7 +134,7 @@ Public Class FitsConnection
                 mType = DBType.SQLite
             Case "MSDAORA"  'Oracle
                 msGetDateString = "SYSDATE"
-                msQuotChar = "TO_DATE"
+                msQuotChar = "'"
                 msGetNewRNo = " SELECT @@IDENTITY AS 'NewRNo' "
                 mType = DBType.Oracle
             Case "MSDASQL"
@@ -404,12 +404,12 @@ ExitErr:
                 Me.SQL += " WHERE upper(CodeType) = " + QuotStr(psCodeType.ToUpper, False)
                 Me.SQL += "   AND upper(Dscp) = " + QuotStr(psDscp.ToUpper, False)
             Else
-                Me.SQL += " WHERE CodeType = " + QuotStr(psCodeType.ToUpper, False)
-                Me.SQL += "   AND Dscp = " + QuotStr(psDscp.ToUpper, False)
+                Me.SQL += " WHERE CodeType = " + QuotStr(psCodeType, False)
+                Me.SQL += "   AND Dscp = " + QuotStr(psDscp, False)
             End If
             iRS = mCnt.Execute(Me.SQL)
             If iRS.EOF Then
-                Return CStr(False)
+                Return ""
             End If
             pCode = iRS.Fields("Code").Value & ""
             iRS.Close()
@@ -564,6 +564,7 @@ ExitErr:
             WriteLog(psSQL)
             Return False
         End Try
+        If rs Is Nothing Then Return False
         Return rs.WriteToFile(psFileName, pEncoding, "", False, True, ",")
     End Function
 
