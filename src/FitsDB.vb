@@ -308,6 +308,7 @@ ErrorHandler:
 
 ExitHandler:
         On Error Resume Next
+        sr.Close()
         Exit Sub
 
 ErrorHandler:
@@ -507,12 +508,18 @@ ErrorHandler:
                 lsTmp = lsTmp & QuotDStr(pRST.FieldName(liI)) & ":"
                 lvTmp = pRST(liI) & ""
                 ' Numeric columns are written without quotes, and all other columns are quoted
-                ' with QuotDStr.
+                ' with QuotJSON.
+
                 Select Case pRST.DataType(liI)
                     Case FitsDataType.Numeric
-                        lsTmp = lsTmp & lvTmp
+                        If lvTmp = "" Then
+                            lsTmp = lsTmp & "null"
+                        Else
+                            lsTmp = lsTmp & lvTmp
+                        End If
                     Case Else
-                        lsTmp = lsTmp & QuotDStr(lvTmp)
+                        lsTmp = lsTmp & QuotJSON(lvTmp)
+
                 End Select
             Next
             lsTmp = lsTmp & "}"
@@ -597,12 +604,26 @@ ErrorHandler:
         End If
         ' Values are trimmed, and each double quote becomes a single quote instead of being
         ' escaped. For example, say "hi" becomes "say 'hi'".
-        lsTmp = Trim(pvStr)
+        lsTmp = EscJSON(Trim(pvStr))
         If InStr(1, lsTmp, """", CompareMethod.Text) > 0 Then
             Return """" & Replace(lsTmp, """", "'", 1, , CompareMethod.Text) & """"
         Else
             Return """" & lsTmp & """"
         End If
 
+    End Function
+
+    Private Function EscJSON(ByVal psStr As String) As String
+        Dim loSB As New System.Text.StringBuilder()
+        For Each lcCh As Char In psStr
+            If lcCh = "\"c Then
+                loSB.Append("\\")
+            ElseIf AscW(lcCh) < 32 Then
+                loSB.Append("\u" & AscW(lcCh).ToString("x4"))
+            Else
+                loSB.Append(lcCh)
+            End If
+        Next
+        Return loSB.ToString()
     End Function
 End Module
