@@ -185,6 +185,7 @@ L1:
             ' of the result is taken; Val turns an empty result into 0.
             pRst = pCnt.Execute(gGetNEWRNO)
             sRNo = pRst.Fields(0).Value & ""
+            pRst.Close()
 
             RNo = Val(sRNo)
         Catch ex As Exception
@@ -608,7 +609,7 @@ L1:
                 Return FitsDataType.DateTime
             Case ADODB.DataTypeEnum.adBigInt, ADODB.DataTypeEnum.adCurrency, ADODB.DataTypeEnum.adDecimal, ADODB.DataTypeEnum.adDouble, ADODB.DataTypeEnum.adInteger, ADODB.DataTypeEnum.adNumeric, ADODB.DataTypeEnum.adSingle, ADODB.DataTypeEnum.adSmallInt, ADODB.DataTypeEnum.adTinyInt, ADODB.DataTypeEnum.adUnsignedSmallInt, ADODB.DataTypeEnum.adUnsignedBigInt, ADODB.DataTypeEnum.adUnsignedInt, ADODB.DataTypeEnum.adUnsignedTinyInt, ADODB.DataTypeEnum.adUnsignedBigInt, ADODB.DataTypeEnum.adVarNumeric
                 Return FitsDataType.Numeric
-            Case ADODB.DataTypeEnum.adChar, ADODB.DataTypeEnum.adLongVarChar, ADODB.DataTypeEnum.adWChar, ADODB.DataTypeEnum.adVarWChar, ADODB.DataTypeEnum.adVarChar
+            Case ADODB.DataTypeEnum.adChar, ADODB.DataTypeEnum.adLongVarChar, ADODB.DataTypeEnum.adWChar, ADODB.DataTypeEnum.adVarWChar, ADODB.DataTypeEnum.adVarChar, ADODB.DataTypeEnum.adLongVarWChar
                 Return FitsDataType.Text
             Case Else
                 Return FitsDataType.Unknown
@@ -616,7 +617,7 @@ L1:
     End Function
 
     Private Sub GetSchema(ByRef pCnt As ADODB.Connection)
-        ' Errors are swallowed and leave _schema empty, so the insert or update built afterwards
+        ' Errors are reported and leave _schema empty, so the insert or update built afterwards
         ' lists no columns.
         Try
             Dim sSql As String, pRst As ADODB.Recordset
@@ -626,6 +627,7 @@ L1:
             pRst = pCnt.Execute(sSql)
             GetSchema(pRst)
         Catch ex As Exception
+            WriteErr(ex)
         End Try
     End Sub
 
@@ -636,6 +638,7 @@ L1:
             pRst = pCnt.Execute(sSql, 0)
             GetSchema(CType(pRst, IRecordSetBase))
         Catch ex As Exception
+            WriteErr(ex)
         End Try
     End Sub
     Private Sub GetSchema(ByRef pCnt As FitsConnection)
@@ -645,6 +648,7 @@ L1:
             pRst = pCnt.Execute(sSql, 0)
             GetSchema(pRst.ADORecordset)
         Catch ex As Exception
+            WriteErr(ex)
         End Try
     End Sub
     Private Sub GetSchema(ByVal pRecordset As IRecordSetBase)
