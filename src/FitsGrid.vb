@@ -1133,7 +1133,7 @@ Public Class FitsGrid
     Private Sub Grid_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim liRow As Integer
         liRow = _Grid.Row
-        If liRow < _Grid.FixedCols OrElse liRow > LastRow Then Exit Sub
+        If liRow < _Grid.FixedRows OrElse liRow > LastRow Then Exit Sub
         If selectedRowDict.ContainsKey(liRow) Then
             _Grid.Row = -1
             selectedRowDict.Remove(liRow)
@@ -1167,9 +1167,10 @@ Public Class FitsGrid
             Return mMutliSelectMode
         End Get
         Set(ByVal value As Boolean)
+            Dim lbWasOn As Boolean = mMutliSelectMode
             mMutliSelectMode = value
             _Grid.Row = -1 : selectedRowDict.Clear()
-            If value Then
+            If value AndAlso Not lbWasOn Then
                 ' The current settings must be saved before they are overwritten below, so that
                 ' turning the mode off can restore them. Row selection, no editing and no
                 ' highlight leave the back colour as the only mark of a selected row.
@@ -1182,7 +1183,7 @@ Public Class FitsGrid
                 _Grid.Editable = C1.Win.C1FlexGrid.Classic.EditableSettings.flexEDNone
                 _Grid.HighLight = C1.Win.C1FlexGrid.HighLightEnum.Never
                 AddHandler _Grid.Click, AddressOf Me.Grid_Click
-            Else
+            ElseIf Not value AndAlso lbWasOn Then
                 _Grid.ExplorerBar = mExplorerBar
                 _Grid.SelectionMode = mSelectionMode
                 _Grid.Editable = mEditable
