@@ -198,7 +198,7 @@ Public Class FitsRS
                 Throw New Exception(_T("此RecordSet不支援MoveLast功能", ""))
             End If
             _recordSet.MoveLast()
-            Return _recordSet.EOF
+            Return _recordSet.EOF = False
         Else
             Return False
         End If
@@ -210,7 +210,7 @@ Public Class FitsRS
                 Throw New Exception(_T("此RecordSet不支援MoveFirst功能", ""))
             End If
             _recordSet.MoveFirst()
-            Return _recordSet.BOF
+            Return _recordSet.BOF = False
         Else
             Return False
         End If
@@ -320,6 +320,7 @@ Public Class FitsRS
         End If
 
         Dim lSW As StreamWriter = Nothing
+        Dim lbOK As Boolean = True
         Try
             Dim lEncoding As System.Text.Encoding = pEncoding
             ' A null encoding falls back to the system default, as the shorter overload uses.
@@ -359,12 +360,13 @@ Public Class FitsRS
 
         Catch ex As Exception
             ErrorProc("FitsRS.WriteToFile")
+            lbOK = False
         End Try
 
 
         If lSW IsNot Nothing Then lSW.Close()
 
-        Return True
+        Return lbOK
     End Function
 
 End Class
