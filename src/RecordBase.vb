@@ -219,7 +219,7 @@ Public MustInherit Class RecordBase
     End Property
     Public ReadOnly Property FileDate As String
         Get
-            Return Me("CorpBNo")
+            Return Me("FileDate")
         End Get
     End Property
 
