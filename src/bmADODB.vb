@@ -98,6 +98,7 @@ L1:
             Rst = gCnt.Execute(vSQL)
         Catch ex As Exception
             WriteErr(ex, "ADODB.ChkRight")
+            Return False
         End Try
 
         If Rst.EOF Then
@@ -132,6 +133,7 @@ L1:
             End If
         Catch ex As Exception
             WriteErr(ex, "ADODB.getCodeDscp")
+            Return False
         End Try
 
         If Rst.EOF Then
@@ -184,6 +186,8 @@ L1:
                     WriteAPLog(My.Application.Info.AssemblyName, "getNo_MSSQL", SQL)
                     Return False
                 End If
+            Case Else
+                Return False
         End Select
 
 
@@ -313,6 +317,8 @@ L1:
             End If
         Catch ex As Exception
             WriteErr(ex, "bmADODB.GetParamValue")
+            psParamValue = ""
+            Return False
         End Try
 
         If Rst.EOF Then
@@ -532,6 +538,8 @@ L1:
             End While
         Catch ex As Exception
             WriteErr(ex, "WriteToText", bmBase._T("寫入檔案錯誤") & ":" & psFile)
+            Stream.Close()
+            Return False
         End Try
 
         Stream.Close()
@@ -595,6 +603,8 @@ L1:
             Stream.Close()
         Catch ex As Exception
             WriteErr(ex, "WriteToCSV", bmBase._T("寫入檔案錯誤") & ":" & psFileName)
+            Stream.Close()
+            Return False
         End Try
 
         Return True
@@ -633,7 +643,7 @@ L1:
                 gQuotDateChar = "'"
                 gGetNEWRNO = " SELECT last_insert_rowid() AS NewRNo "
                 gDBDscp = "SQLITE" '資料庫描述
-            Case "SQLOLEDB"
+            Case "SQLOLEDB", "SQLOLED"
                 gGetDate = "getDate()"
                 gWildCard = "%"
                 gQuotDateChar = "'"
@@ -836,7 +846,7 @@ L1:
             gCntStr = gDS
             WriteLog("APID:" & gAPID)
             If ConnectADO(gCntStr, gCnt) = False Then
-                ErrMsg = bmBase._T("連線失敗!") & vbCrLf & gDS & vbCrLf
+                ErrMsg = bmBase._T("連線失敗!") & vbCrLf & Replace(gDS, gDBPwd, "****") & vbCrLf
                 MsgBox(ErrMsg)
                 End
             Else
@@ -977,6 +987,7 @@ L1:
 
         If Rst.EOF Then
             psRetMsg = "ErrorNoUserRec:" & gUserID
+            IDCnt.Close()
             Return False
         End If
         gUserPwd = Rst.Fields("UserPwd").Value & ""
@@ -1012,6 +1023,7 @@ L1:
         End If
         If Rst.EOF Then
             psRetMsg = "ErrorNoRightRec:" & gGrpID & "-" & FName
+            IDCnt.Close()
             Return False
         End If
         '
@@ -1019,6 +1031,7 @@ L1:
             .RFlag = Rst.Fields("RFlag").Value & ""
             If .RFlag = "N" Then
                 psRetMsg = "ErrorNoRunRight"
+                IDCnt.Close()
                 Return False
             End If
             .AFlag = Rst.Fields("AFlag").Value & ""
@@ -1034,10 +1047,12 @@ L1:
         gQFlag = R.QFlag
         gPFlag = R.PFlag
         WriteLog("SetRight:" & gAFlag & "/" & gDFlag & "/" & gUFlag & "/" & gQFlag)
+        IDCnt.Close()
         Return True
 
 L0:
         On Error Resume Next
+        IDCnt.Close()
         IDCnt = Nothing
         Exit Function
 L1:
