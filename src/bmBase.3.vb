@@ -98,7 +98,7 @@ Partial Module bmBase
 
         lProcess = New System.Diagnostics.Process()
         lProcess.StartInfo.FileName = sFile
-        If InStr(psCmd, "\") > 0 Then lProcess.StartInfo.WorkingDirectory = GetPath(psCmd)
+        If InStr(sFile, "\") > 0 Then lProcess.StartInfo.WorkingDirectory = GetPath(sFile)
         lProcess.StartInfo.Arguments = sArg
         ' Style 1 shows the window normally, 2 maximizes it, and any other value minimizes it.
         If piWindowStyle = 1 Then
@@ -167,6 +167,7 @@ Partial Module bmBase
             lProcess.WaitForExit(piWaitSec * 1000)
             If lProcess.HasExited = False Then
                 lProcess.Kill()
+                lProcess.Close()
                 GoTo L0
             End If
         Else
@@ -318,8 +319,12 @@ Partial Module bmBase
                 psLine1 = psTest
                 psLine2 = ""
             Else
-                liSplit = piLen
-                If lTestByte(piLen - 1) > 127 Then liSplit = liSplit - 1
+                liSplit = 0
+                For i = 0 To psTest.Length - 1
+                    j = System.Text.Encoding.Default.GetByteCount(psTest.Substring(i, 1))
+                    If liSplit + j > piLen Then Exit For
+                    liSplit = liSplit + j
+                Next
                 s2 = liLength - liSplit
                 ReDim lLine1Byte(liSplit - 1)
                 ReDim lLine2Byte(s2 - 1)
