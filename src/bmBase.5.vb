@@ -140,6 +140,7 @@ ErrorHandler:
                 ErrorSave("PortOpen")
                 lbReturn = False
             Finally
+                If Not lbReturn AndAlso lnOutPtr.ToInt32() <> INVALID_HANDLE_VALUE Then CloseHandle(lnOutPtr)
             End Try
             Return lbReturn
         End If
@@ -171,6 +172,7 @@ ErrorHandler:
             ErrorSave("PortOpen")
             lbReturn = False
         Finally
+            If Not lbReturn AndAlso lnOutPtr.ToInt32() <> INVALID_HANDLE_VALUE Then CloseHandle(lnOutPtr)
         End Try
         Return lbReturn
     End Function
@@ -355,8 +357,11 @@ ErrorHandler:
         Dim lfs As FileStream
         Dim limg As Image
         lfs = New FileStream(psFileName, FileMode.Open, FileAccess.Read)
-        limg = Image.FromStream(lfs)
+        Dim lms As New MemoryStream()
+        lfs.CopyTo(lms)
         lfs.Close()
+        lms.Position = 0
+        limg = Image.FromStream(lms)
         Return limg
 ErrorExit:
         On Error Resume Next
@@ -419,7 +424,7 @@ ErrorExit:
         Exit Sub
 ErrorHandler:
         lsMsg = "[ClearFile]" & Err.Source & "/" & Err.Erl & vbCrLf
-        lsMsg = "Err No: " & Err.Number & " => " & Err.Description
+        lsMsg &= "Err No: " & Err.Number & " => " & Err.Description
 
         WriteText(lsMsg, "C:\APClient\LogC.txt", Nothing)
         Resume ErrorExit
@@ -746,11 +751,15 @@ ErrorHandler:
             End If
         Else
             '當超過長度時,例如口號在程式，但規格少一點
-            ReDim Preserve loByte(piLen - 1)
+            Dim liChars As Integer = psText.Length
+            Do While LenB(Left(psText, liChars)) > piLen
+                liChars -= 1
+            Loop
+            ReDim Preserve loByte(LenB(Left(psText, liChars)) - 1)
             loWordByte = System.Text.Encoding.Convert(
                 System.Text.Encoding.Default,
                 System.Text.Encoding.Unicode, loByte)
-            Return System.Text.Encoding.Unicode.GetString(loWordByte)
+            Return FixLenString(System.Text.Encoding.Unicode.GetString(loWordByte), piLen, pbRight, psChar)
         End If
     End Function
 
