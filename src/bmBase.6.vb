@@ -134,7 +134,7 @@ Partial Module bmBase
         Dim lsRet As String = ""
         If pByteArray.Length = 0 Then Return ""
         For li = 0 To pByteArray.Length - 1
-            If li = piLineLen Then lsRet &= vbCrLf
+            If piLineLen > 0 AndAlso li > 0 AndAlso li Mod piLineLen = 0 Then lsRet &= vbCrLf
             ls = Hex(pByteArray(li))
             If ls.Length = 1 Then ls = "0" & ls
             lsRet &= ls & psSep
