@@ -264,6 +264,7 @@ ErrHandler:
 
         Dim status As Boolean = False
         Dim AppName = FileName
+        If Right(AppName, 4) = ".exe" Then AppName = Left(AppName, Len(AppName) - 4)
         ' Both the bare name and the name with ".exe" are tried. Any error is logged and the
         ' result stays False.
         If Process.GetProcessesByName(AppName).Length > 0 Then
@@ -446,7 +447,7 @@ ErrHandler:
         Const PROCNAME As String = "CallHttp"
 
         Dim httpReq As System.Net.HttpWebRequest
-        Dim httpResp As System.Net.HttpWebResponse
+        Dim httpResp As System.Net.HttpWebResponse = Nothing
 
         Dim strRealHTML As String = ""
         CallHttp = ""
@@ -489,6 +490,7 @@ ErrHandler:
 
 ExitProc:
         On Error Resume Next
+        If httpResp IsNot Nothing Then httpResp.Close()
         Exit Function
 
 ErrHandler:
