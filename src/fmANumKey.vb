@@ -25,8 +25,8 @@ Public Class fmANumKey
 
     '載入輸入視窗
     Private Sub fmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        ' Load is raised only the first time an instance is shown, so a reused instance keeps its
-        ' previous text and flag.
+        ' Load is raised only the first time an instance is shown; ShowInput sets the text and
+        ' flag again for a reused instance.
         initForm()
     End Sub
 
@@ -238,12 +238,15 @@ Public Class fmANumKey
         Dim lsReturnButton = False
         ' Must be set before ShowDialog, because Load copies it into the box.
         msDefault = psDefault
+        txtKey.Text = msDefault
+        txtKey.SelectionStart = Len(txtKey.Text)
+        mbInputOK = False
         Try
-            ' Any exception raised while the dialog runs is swallowed, and the current text is
-            ' still returned.
+            ' Any exception raised while the dialog runs is swallowed; the current text is still
+            ' returned, as not accepted.
             ShowDialog()
         Catch ex As Exception
-
+            mbInputOK = False
         End Try
         psInputText = txtKey.Text
         If mbInputOK = True Then
