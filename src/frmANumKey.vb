@@ -203,6 +203,7 @@ L1:
             ' Chr(0) shows plain text. This is needed because EnterPWD sets "*" on the same reused
             ' instance.
             txtKey.PasswordChar = Chr(0)
+            mbInputOK = False
             ShowDialog()
         Catch ex As Exception
 
@@ -235,6 +236,7 @@ L1:
             ' Chr(0) shows plain text. This is needed because EnterPWD sets "*" on the same reused
             ' instance.
             txtKey.PasswordChar = Chr(0)
+            mbInputOK = False
             ShowDialog()
         Catch ex As Exception
 
@@ -266,6 +268,7 @@ L1:
         msDefault = psDefault
         ' The mask stays in effect until ShowInput or ShowInput2 resets it.
         txtKey.PasswordChar = "*"
+        mbInputOK = False
 
         ShowDialog()
 
