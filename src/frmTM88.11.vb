@@ -586,7 +586,7 @@ Partial Public Class frmTM88
 
                     ' When a name already ends in ")", the two listed captions are dropped from
                     ' the printed line; other captions stay.
-                    If Mid(mvItemNo, Len(mvItemNo), 1) = ")" Then
+                    If Microsoft.VisualBasic.Right(mvItemNo, 1) = ")" Then
                         Select Case xPrice
                             Case _T("例", ""), _T("小", "")
                                 xPrice = ""
@@ -759,7 +759,6 @@ Partial Public Class frmTM88
                             If mvItemNo <> _T("支出", "") Then
                                 If xRKPType = "" Then
                                     mvDeductAmt = mvDeductAmt + Val(xAmt)
-                                    mvItemRow = mvItemRow - mvOrderQty
                                     GoTo cont1
                                 End If
                             End If
