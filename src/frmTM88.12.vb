@@ -15,7 +15,7 @@ Partial Public Class frmTM88
 
         Dim lrValue As Object
         Dim lrRemark As Object
-        Dim item As Integer
+        Dim item As Double
 
 
         Dim rs As FitsRS
