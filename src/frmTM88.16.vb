@@ -128,6 +128,7 @@ Partial Public Class frmTM88
         orderH.TblSeq = vTD.Item("TblSeq")
         orderH.UserID = vTD.Item("UserID")
         orderH.ServID = vTD.Item("ServID") & ""
+        orderH.Remark = vTD.Item("Remark") & ""
 
         vGuestTS = vTD.Item("FileDate")
         vTmp2 = vTD.Item("Remark") & ""
@@ -339,7 +340,7 @@ Partial Public Class frmTM88
                 .CurrentY = .CurrentY + 30
                 vTS = "("
                 ' 20160129
-                If Mid(vTmp2, 1, 4) = _T("主", "") & ":" _
+                If Mid(vTmp2, 1, 2) = _T("主", "") & ":" _
                     Or Microsoft.VisualBasic.Left(Trim(vTmp2), 3) = _T("桌數", "") & ":" Then
                     vTS = ""
                 Else
@@ -452,7 +453,7 @@ Partial Public Class frmTM88
             vServType = vTD.Item("ServType") & ""
             ' Names ending in ")" already carry their size, so the 例 and 小 captions are dropped;
             ' other names drop only the 時價 caption.
-            If Mid(vItemName, Len(vItemName), 1) = ")" Then
+            If Microsoft.VisualBasic.Right(vItemName, 1) = ")" Then
                 Select Case vPriceCap
                     Case _T("例", ""), _T("小", "")
                         vPriceCap = ""
@@ -467,7 +468,7 @@ Partial Public Class frmTM88
             ' The length guard is needed because Mid with a start of 0 raises an error for
             ' one-character names.
             If vItemName.Length > 1 Then
-                If Mid(vItemName, Len(vItemName) - 1, 2) = "-." Then GoTo SkipLoop1 '"-."視同刪除, 不列印
+                If Microsoft.VisualBasic.Right(vItemName, 2) = "-." Then GoTo SkipLoop1 '"-."視同刪除, 不列印
             End If
             ' A "------" row only draws a separator. It is not counted and adds nothing to the
             ' amounts.
