@@ -284,7 +284,9 @@ Partial Public Class frmTM88
             vSQL = vSQL & " From ORDERI"
             vSQL = vSQL & " Where OrderPID = " & QuotStr(psOrderPID, False)
             vSQL = vSQL & "   AND OPDate Is Null"
-            vSQL = vSQL & "   AND OrderTime = " & QuotStr(psOrderTime, False)
+            If psOrderTime <> "" Then
+                vSQL = vSQL & "   AND OrderTime = " & QuotStr(psOrderTime, False)
+            End If
             vSQL = vSQL & "   AND ItemType <> 'A1' "
             vSQL = vSQL & "   AND ItemType <> 'AN' "
             vSQL = vSQL & "   AND ItemType <> 'T1' "
@@ -374,7 +376,7 @@ Partial Public Class frmTM88
                 ' the order Remark is used as the customer number.
                 If ValFS(mvOrderHSave.AreaNo) >= 91 Then
 
-                    vSQL = "Select Tel1 , BillAddr1 , BillAddr2, Remark1 From Cust "
+                    vSQL = "Select Tel1 , Mobile , BillAddr1 , BillAddr2, Remark1 From Cust "
                     vSQL = vSQL & " Where CustName = " & QuotStr(mvOrderHSave.TblName, False)
 
                     rs = goFC.Execute(vSQL, 0)
