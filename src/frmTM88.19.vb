@@ -302,7 +302,9 @@ Partial Public Class frmTM88
             vSQL = vSQL & " From ORDERI"
             vSQL = vSQL & " Where OrderPID = " & QuotStr(wkOrderPID, False)
             vSQL = vSQL & "   AND OPDate Is Null"
-            vSQL = vSQL & "   AND OrderTime = " & QuotStr(psOrderTime, False)
+            If psOrderTime <> "" Then
+                vSQL = vSQL & "   AND OrderTime = " & QuotStr(psOrderTime, False)
+            End If
             vSQL = vSQL & "   AND ItemType <> 'A1' "
             vSQL = vSQL & "   AND ItemType <> 'AN' "
             vSQL = vSQL & "   AND ItemType <> 'T1' "
@@ -384,7 +386,7 @@ Partial Public Class frmTM88
                 ' In this area the table name is the customer name. In the other branch, the order
                 ' remark holds the customer number.
                 If ValFS(wk.AreaNo) >= 91 Then
-                    vSQL = "Select Tel1 , BillAddr1 , BillAddr2, Remark1 From Cust "
+                    vSQL = "Select Tel1 , Mobile , BillAddr1 , BillAddr2, Remark1 From Cust "
                     vSQL = vSQL & " Where CustName = " & QuotStr(wk.TblName, False)
                     rsD = goFC.Execute(vSQL, 0)
                     If Not rsD.EOF Then
