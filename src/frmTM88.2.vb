@@ -117,7 +117,7 @@ Partial Public Class frmTM88
             End If
             ' Items whose names end with ".." never reach the slip. Names ending with "-." are
             ' read but skipped in the loop.
-            vSQL += "   AND not ( itemname like '%..' ) "
+            vSQL += "   AND not ( i.itemname like '%..' ) "
             ' Listing all items, or having no order time, prints every round of the order instead
             ' of one OrderTime.
             If msPrintOrderListAll = "Y" Or pvOrderTime = "" Then
@@ -311,6 +311,8 @@ Partial Public Class frmTM88
         '
         If msPrintOrderNoAmt = "Y" Then
             lvTableMsg = "1990#>675"
+        ElseIf mvPrintOrderAddBox = "Y" Then
+            lvTableMsg = "<1760#^525#^450"
         Else
             ' Row column widths must match the header table so quantity and amount line up under
             ' their captions.
@@ -342,7 +344,7 @@ Partial Public Class frmTM88
             lvOrderTime = loRS("OrderTime") & ""
             lvServType = loRS("ServType") & ""
             '
-            If Mid(lvItemName, Len(lvItemName), 1) = ")" Then
+            If Microsoft.VisualBasic.Right(lvItemName, 1) = ")" Then
                 Select Case lvPriceCap
                     Case _T("例", ""), _T("小", "")
                         lvPriceCap = ""
