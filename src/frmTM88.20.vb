@@ -312,7 +312,9 @@ Partial Public Class frmTM88
                 vSQL += " From ORDERI"
                 vSQL += " Where OrderPID = " & QuotStr(psOrderPID, False)
                 vSQL += "   AND OPDate Is Null"
-                vSQL += "   AND OrderTime = " & QuotStr(psOrderTime, False)
+                If psOrderTime <> "" Then
+                    vSQL += "   AND OrderTime = " & QuotStr(psOrderTime, False)
+                End If
 
                 vSQL += "   AND ItemType <> 'A1' "
                 vSQL += "   AND ItemType <> 'AN' "
