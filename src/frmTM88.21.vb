@@ -335,7 +335,9 @@ Partial Public Class frmTM88
                 vSQL = vSQL & " From ORDERI"
                 vSQL = vSQL & " Where OrderPID = " & QuotStr(psOrderPID)
                 vSQL = vSQL & "   AND OPDate Is Null"
-                vSQL = vSQL & "   AND OrderTime = " & QuotStr(psOrderTime)
+                If psOrderTime <> "" Then
+                    vSQL = vSQL & "   AND OrderTime = " & QuotStr(psOrderTime)
+                End If
                 vSQL = vSQL & "   AND ItemType <> 'A1' "
                 vSQL = vSQL & "   AND ItemType <> 'AN' "
                 vSQL = vSQL & "   AND ItemType <> 'T1' "
