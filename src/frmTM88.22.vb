@@ -848,7 +848,7 @@ PrintItem:
             vKSeqNo = ""
 
             If mvSortByType = "ITEM" Then '2016新增
-                vSQL = "Select i.StoreID, i.OrderUserID, i.OrderTime ,i.TypeNo, mi.ItemNo, i.ItemName , i.ItemType ,  i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark , Sum(Qty) as Qty , sum(Amt) as Amt "
+                vSQL = "Select i.StoreID, i.OrderUserID, i.OrderTime ,i.TypeNo, mi.ItemNo, i.ItemName , i.ItemType ,  i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark , i.KSMark , Sum(Qty) as Qty , sum(Amt) as Amt "
                 vSQL = vSQL & " From ORDERI i Left Join MenuItem mi "
                 vSQL = vSQL & "   On i.TypeNo = mi.TypeNo and i.Itemname = mi.ItemName "
                 vSQL = vSQL & " WHERE i.OrderPID = " & QuotStr(pvOrderPID)
@@ -856,7 +856,7 @@ PrintItem:
                 vSQL = vSQL & "   AND i.OrderTime = " & QuotStr(pvOrderTime)
                 vSQL = vSQL & "   AND i.KPort = " & QuotStr(pvKPort)
                 vSQL = vSQL & "   AND Left(i.ItemName, 1) <> '^' "
-                vSQL = vSQL & " Group by i.StoreID, i.OrderUserID, i.OrderTime , i.TypeNO, mi.ItemNo, i.ItemName , i.ItemType , i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark"
+                vSQL = vSQL & " Group by i.StoreID, i.OrderUserID, i.OrderTime , i.TypeNO, mi.ItemNo, i.ItemName , i.ItemType , i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark , i.KSMark"
                 vSQL = vSQL & " Order By i.StoreID, i.OrderUserID, i.OrderTime , i.TypeNO, mi.ItemNo, i.ItemName , i.ItemType , i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark"
                 iRs = FitsDB.goFC.ExecuteSet(vSQL)
                 Do While Not iRs.EOF
