@@ -383,7 +383,7 @@ Partial Public Class frmTM88
             .EndDoc()
             If mvLogMode = "Y" Then
                 vFileNme = vsp.DocName
-                Call bmBase.WriteLog(bmBase.vMsg, vsp.Device & ".log")
+                Call bmBase.WriteLog(vFileNme, vsp.Device & ".log")
             End If
             ' The document name is reset so later jobs do not reuse this slip's name.
             .DocName = App.EXEName
