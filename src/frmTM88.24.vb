@@ -67,6 +67,7 @@ Partial Public Class frmTM88
                     vItemName = vItemCode
                 End If
             End If
+            rst.Close()
         End If
 
         '------------------------------------------
@@ -339,7 +340,7 @@ PrintFooter:
 
         If mvLogMode = "Y" Then
             vLogFile = vsp.DocName
-            WriteLog(vMsg, vsp.Device & ".log")
+            WriteLog(vLogFile, vsp.Device & ".log")
         End If
 
         ' Reset so later print jobs do not keep this slip's document name.
