@@ -379,9 +379,9 @@ Partial Public Class frmTM88
                                 .CurrentY = .CurrentY + 100
                                 .DrawLine(.MarginLeft, .CurrentY, 3000, .CurrentY)
                                 .CurrentY = .CurrentY + 200
-                                vOldStoreID = vStoreID
                             End With
                         End If
+                        vOldStoreID = vStoreID
                 End Select
 
                 sCat = ".30"
