@@ -877,7 +877,11 @@ LOOP_DETAIL_FOCIVE:
             If mvPayTypeDscp = "(" & _T("複式", "") & ")" _
             Or mvPayTypeDscp = "(" & _T("公司招待", "") & ")" _
             Then
-                lvCP930Str = " SIGN:[" & lvCustNO & "] "
+                If Len(lvCustNO) >= 16 And lvMainPayType <> "" Then
+                    lvCP930Str = " SIGN:[XXXX-XXXX-XXXX-" & RightFS(lvCustNO, 4) & "] "
+                Else
+                    lvCP930Str = " SIGN:[" & lvCustNO & "] "
+                End If
                 Call bmBase.EP_Line(pvCPrinter, lvEP, lvCP930Str)
             End If
         End If
