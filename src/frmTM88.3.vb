@@ -245,7 +245,7 @@ Partial Public Class frmTM88
                     ' A name ending in ")" drops the two size captions; any other name drops only
                     ' the market-price caption. A caption that survives is printed after the name
                     ' as "-caption".
-                    If Mid(vItemName, Len(vItemName), 1) = ")" Then
+                    If Len(vItemName) > 0 AndAlso Mid(vItemName, Len(vItemName), 1) = ")" Then
                         Select Case vPriceCap
                             Case _T("例", ""), _T("小", "")
                                 vPriceCap = ""
@@ -377,6 +377,7 @@ Next_0:
 Exit_:
         ' Errors are ignored from here on, so leaving the function cannot raise again.
         On Error Resume Next
+        If PrintOrderMPO = False Then vsp.KillDoc()
         Exit Function
 Err_:
         ErrorSave("PrintOrderMPO", "")

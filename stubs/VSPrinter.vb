@@ -100,6 +100,10 @@ Namespace Global.AxVSPrinter8Lib
             PrintDoc()
         End Sub
 
+        Public Sub KillDoc()
+            mDoc = Nothing
+        End Sub
+
         ''' <summary>Writes the last finished document to the current Device.</summary>
         Public Sub PrintDoc()
             If mLastDoc Is Nothing Then Exit Sub
