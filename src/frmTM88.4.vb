@@ -19,6 +19,7 @@ Partial Public Class frmTM88
         Dim mPrice, mAmt, mUnitPrice As Decimal
         Dim oRsH, oRsI As FitsRS
         Dim mMsg As String
+        Dim mDocOpen As Boolean
 
         ' "Y" selects the narrow 58mm layout, with a 2800 rule width instead of 3600 and narrower
         ' item columns.
@@ -62,6 +63,7 @@ Partial Public Class frmTM88
         With vsp
             .DocName = _T("預點單", "")
             .StartDoc()
+            mDocOpen = True
             .TextAlign = 6
             .FontName = _T("新細明體", "")
             .FontSize = 14
@@ -195,6 +197,7 @@ NextPH:
                 .Paragraph = "地址：" & mShipAddr
             End If
             .EndDoc()
+            mDocOpen = False
         End With
 
         Print_PH = True
@@ -202,6 +205,7 @@ NextPH:
 EndProc:
         ' Clears the handler so nothing in the exit path can jump back to ShowError.
         On Error Resume Next
+        If mDocOpen Then vsp.KillDoc()
         Exit Function
 ShowError:
         ErrorProc("Print_PH")
