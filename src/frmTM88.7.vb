@@ -124,7 +124,7 @@ Partial Public Class frmTM88
                 Else
                     vSQL = vSQL & "   AND i.OrderDate = " & FitsDB.goFC.QuotDate(lvSlipDate)
                 End If
-                vSQL = vSQL & "   AND not ( itemname like '%..' ) "
+                vSQL = vSQL & "   AND not ( i.itemname like '%..' ) "
                 ' Printing all rounds, or having no order time, selects every round of the order.
                 ' Otherwise only this round is printed.
                 If msPrintOrderListAll = "Y" Or pvOrderTime = "" Then
@@ -320,7 +320,7 @@ GoNewCode:
                 asItemM = Mid(loRs("Remark") & "", 1, 2)
                 ' Names ending in ")" already carry their size, so the default and small price
                 ' caps are dropped.
-                If Mid(asItemName, Len(asItemName), 1) = ")" Then
+                If Microsoft.VisualBasic.Right(asItemName, 1) = ")" Then
                     Select Case asPrCap
                         Case _T("例", ""), _T("小", "")
                             asPrCap = ""
@@ -334,10 +334,10 @@ GoNewCode:
 
                 ' When printing every round, the first row of the current round gets a tilde
                 ' divider between earlier rounds and this one, printed at most once. It is left
-                ' out when exactly one item was counted before it.
+                ' out when no item was counted before it.
                 If lsPrintOrderListAll = "Y" Then
                     If bcListN = pvOrderTime Then
-                        If lnTotItem = 1 Then
+                        If lnTotItem = 0 Then
                             lsPrintOrderListAll = ""
                         Else
                             lsEscP = " ~~~~~~~~~~~~~~~~~~~~~~~~~~~~ "
@@ -348,7 +348,7 @@ GoNewCode:
                 End If
                 ' Names ending in "-." are neither printed nor counted, and "------" prints as a
                 ' divider.
-                If Mid(asItemName, Len(asItemName) - 1, 2) = "-." Then '去掉[.] 20040819
+                If Microsoft.VisualBasic.Right(asItemName, 2) = "-." Then '去掉[.] 20040819
                 ElseIf asItemName = "------" Then
                     lsEscP = "------------------------------" '30
                     EP_Put(pvPrinter, ioEP, lsEscP & vbCrLf)
