@@ -894,7 +894,11 @@ NextRec2:
 
             If sCustNo <> "" Then
                 If mvPayTypeDscp = "(" & _T("複式", "") & ")" Or mvPayTypeDscp = "(" & _T("公司招待", "") & ")" Then
-                    sTmp = " SIGN:[" & sCustNo & "] "
+                    If Len(sCustNo) >= 16 And sPayType <> "" Then
+                        sTmp = " SIGN:[XXXX-XXXX-XXXX-" & RightFS(sCustNo, 4) & "] "
+                    Else
+                        sTmp = " SIGN:[" & sCustNo & "] "
+                    End If
                     EP_Line(pvCPrinter, hPort, sTmp)
                 End If
 
