@@ -356,7 +356,7 @@ Partial Public Class frmTM88
                 v2 = Val(Chk)
                 ' Mid needs gPOSID to be at least two characters long. A shorter value raises an
                 ' error, the handler takes over, and the second barcode is never printed.
-                v1 = Format(gOPDate, "YYMMDD") & Mid(gPOSID, Len(gPOSID) - 1, 2) & FixLenRightWith0(v2, 8)
+                v1 = Format(gOPDate, "yyMMdd") & Mid(gPOSID, Len(gPOSID) - 1, 2) & FixLenRightWith0(v2, 8)
                 vBarCode = GS & "h" & Chr(80)        ' 35 Barcode Bottom, Hight(0-255), Option A
                 EscP_Text(phPrinter, vBarCode)
                 vBarCode = GS & "w" & Chr(1)        ' 3-2-1, Width (1~6), Option A
