@@ -47,6 +47,7 @@ Partial Public Class frmTM88
         Dim mvDelMark As String, mvCustName As String, mvTel1 As String
         Dim mvCheckFreeRemark As String
         Dim mvTotalCost As Decimal
+        Dim mvDocStarted As Boolean = False
 
 
         If pvRePrintFlag = "" Then
@@ -237,6 +238,7 @@ Partial Public Class frmTM88
 
         ' 開始列印
         vsp.StartDoc()
+        mvDocStarted = True
 
         ' The table number is the OrderPID text before the first "-". Example: "A12-03" gives
         ' "A12". With no dash, or a dash in first position, the whole OrderPID is used.
@@ -367,7 +369,7 @@ Partial Public Class frmTM88
             ' bills, BillTime otherwise) and the last character of the check number.
             If mvPrintCheckNoCheckNo = "Y" Then
                 If mvBillTime = "" Then
-                    mvPrintCheckNo = Format(Now(), "hhmm") & Mid(pvCheckNo, Len(pvCheckNo), 1)
+                    mvPrintCheckNo = Format(Now(), "HHmm") & Mid(pvCheckNo, Len(pvCheckNo), 1)
                 Else
                     mvPrintCheckNo = Format(mvBillTime, "hhmm") & Mid(pvCheckNo, Len(pvCheckNo), 1)
                 End If
@@ -1114,6 +1116,7 @@ nextz:
         ' In preview the form is shown modally after EndDoc. Otherwise the document goes
         ' straight to the device.
         vsp.EndDoc()
+        mvDocStarted = False
         vsp.TableBorder = 4
         If vsp.Preview Then
             vMsg = _T("結帳單印表完成", "") & ".."
@@ -1127,6 +1130,7 @@ nextz:
         PrintCheck58S1 = True
 ExitSub:
         On Error Resume Next
+        If mvDocStarted Then vsp.KillDoc()
         Exit Function
 
 lblErr:
