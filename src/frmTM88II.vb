@@ -237,6 +237,7 @@ Partial Public Class frmTM88
         Dim vRemarks() As String
         Dim vRemark As String
         Dim vPrintCheck58mm As String
+        Dim vFailed As Boolean
 
         PrintToGo = False
         ' Option Compare Text makes the "Y" tests below case-insensitive, so "y" also selects the
@@ -300,12 +301,13 @@ Partial Public Class frmTM88
 
         vsp.Paragraph = ""
         vsp.EndDoc()
-        PrintToGo = True
+        PrintToGo = Not vFailed
 L0:
         On Error Resume Next
         Exit Function
 L1:
         ErrorSave("frmTM88_PrintToGo", "")
+        vFailed = True
         Resume Next
     End Function
     ''' <summary>
@@ -406,7 +408,7 @@ L0:
         Exit Function
 L1:
         ErrorProc("frmTM88II_CheckFirstOrder")
-        Resume Next
+        Resume L0
     End Function
     ''' <summary>
     ''' Same slip as EscMPO_QRCode, but a missing or unopenable printer is only logged. The QR data
