@@ -404,8 +404,11 @@ Partial Public Class frmTM88
 
             '印出累積點數
             If mvInvPrintPoint = "Y" Then
-                vMsg = _T("累積點數", "") & ": " & vRs("TPoint") & ""
-                EP_Line(vCPrinter, vPortHnd, vMsg)
+                vRs = New FitsRS(CmdExecute(gCnt, "select TPoint From CUST Where CustNo = ?", vVIPNo), "", False)
+                If vRs.EOF = False Then
+                    vMsg = _T("累積點數", "") & ": " & vRs("TPoint") & ""
+                    EP_Line(vCPrinter, vPortHnd, vMsg)
+                End If
             End If
         End If
 
@@ -924,7 +927,11 @@ Skip_PrintItem_None:
         If vCustNO <> "" Then
             ' The SIGN line prints only when the payment label is exactly 複式 or 公司招待.
             If mvPayTypeDscp = "(" & _T("複式", "") & ")" Or mvPayTypeDscp = "(" & _T("公司招待", "") & ")" Then
-                vMsg = " SIGN:[" & vCustNO & "] "
+                If Len(vCustNO) >= 16 And vPayType <> "" Then
+                    vMsg = " SIGN:[XXXX-XXXX-XXXX-" & RightFS(vCustNO, 4) & "] "
+                Else
+                    vMsg = " SIGN:[" & vCustNO & "] "
+                End If
                 EP_Line(vCPrinter, vPortHnd, vMsg)
             End If
         End If
