@@ -421,7 +421,7 @@ Partial Public Class frmTM88
 			vRefKPType = rstI("RefKPType") & ""
 			vServType = rstI("ServType") & ""
 			
-			If Mid(vItemName, Len(vItemName), 1) = ")" Then
+			If Microsoft.VisualBasic.Right(vItemName, 1) = ")" Then
 				Select Case vTypeCap
 					Case _T("例", ""), _T("小", "")
 						vTypeCap = ""
@@ -792,7 +792,11 @@ Next2:
 		
 		If vCustNO <> "" Then
 			If (mvPayTypeDscp = "(" & _T("複式", "") & ")") Or (mvPayTypeDscp = "(" & _T("公司招待", "") & ")") Then
-				vLineTotal = " SIGN:[" & vCustNO & "] "
+				If (Len(vCustNO) >= 16) And (vPayType <> "") Then
+					vLineTotal = " SIGN:[XXXX-XXXX-XXXX-" & Mid(vCustNO, Len(vCustNO) - 3, 4) & "] "
+				Else
+					vLineTotal = " SIGN:[" & vCustNO & "] "
+				End If
 				PortPut(ILPT0, vLineTotal & vbCrLf)
 			End If
 		End If
