@@ -101,7 +101,7 @@ Partial Public Class frmTM88
             Else
                 vSQL = vSQL & "   AND i.OrderDate = " & goFC.QuotDate(vOrderDate)
             End If
-            vSQL = vSQL & "   AND not ( itemname like '%..' ) "
+            vSQL = vSQL & "   AND not ( i.itemname like '%..' ) "
             If msPrintOrderListAll = "Y" Or pvOrderTime = "" Then
             Else
                 vSQL = vSQL & "   AND i.OrderTime = " & QuotStr(pvOrderTime, False)
@@ -292,7 +292,7 @@ PayorderCopy:
             sSvcType = rs.Item("ServType") & ""
             sSetRemark = Mid(CStr(rs.Item("Remark") & ""), 1, 2)
 
-            If Mid(sItemName, Len(sItemName), 1) = ")" Then  '臨時增加的品項
+            If Microsoft.VisualBasic.Right(sItemName, 1) = ")" Then  '臨時增加的品項
                 Select Case sCap
                     Case _T("例", ""), _T("小", "")
                         sCap = ""
@@ -303,7 +303,7 @@ PayorderCopy:
             End If
             If sPrintOrderListAll = "Y" Then
                 If sOrderTime = pvOrderTime Then
-                    If iNSQty = 1 Then
+                    If iNSQty = 0 Then
                         sPrintOrderListAll = ""
                     Else
                         sTmp = " ~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~ "
