@@ -86,7 +86,18 @@ Public Class KeypadTests
     End Sub
 
     <Fact>
+    Public Sub A_reused_dialog_closed_by_its_window_after_an_OK_returns_False()
+        For Each f As Object In New Form() {New frmANumKey, New fmANumKey}
+            Dim s As String = ""
+            Assert.Equal(True, Drive(f, Sub() Press(f, "cmdNum5", "cmdOK"), Function() f.ShowInput(s)))
+            Assert.Equal(False, Drive(f, Sub() f.Close(), Function() f.ShowInput(s)))
+            f.Dispose()
+        Next
+    End Sub
+
+    <Fact>
     Public Sub Back_drops_the_last_character_and_Clear_empties()
+
         For Each f As Object In New Form() {New frmANumKey, New fmANumKey}
             Dim seen As New List(Of String), s As String = ""
             Drive(f, Sub()

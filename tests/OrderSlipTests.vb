@@ -145,7 +145,23 @@ Public Class OrderSlipTests
         Assert.Equal(n + 2, CInt(NextSlipNo()))
     End Sub
 
+    ''' <summary>Sorted, the round's like lines are merged; ItemName is named by its table in the join.</summary>
+    <Theory>
+    <InlineData("Y", "")>
+    <InlineData("", "Y")>
+    <InlineData("Y", "Y")>
+    Public Sub Sorted_order_slip_prints_the_rounds_items(ps58mm As String, psESC As String)
+        NewOrder()
+        Route(PRN, ps58mm, psESC)
+        Slip("PrintOrderSort", "Y")
+        LorraTix.Program.PrintMessage("ORDER:OS1-3,12:00:00")
+        Dim s As String = Env.Printed(PRN).Single()
+        Assert.Contains("Beef Noodle", s)
+        Assert.Contains("Green Tea", s)
+    End Sub
+
     ''' <summary>Listing every round charges the service rate on the printed rows that are not NS.</summary>
+
     <Theory>
     <InlineData("", "", "服務費: | 17元")>
     <InlineData("Y", "", "服務費: | 17元")>

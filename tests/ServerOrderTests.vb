@@ -147,6 +147,9 @@ Public Class ServerOrderTests
         Sql("UPDATE orderi SET refcheckno = 'C1' WHERE tblname = 'OQ1' AND itemname = 'A'")
         Assert.Equal("[{""itemname"":""B"",""itemtype"":""A1"",""pricecap"":"""",""qty"":2,""amt"":30,""remark"":"""",""iss2"":""""}]", Env.Send("QRYORD", "OQ1"))
         Assert.Equal("[]", Env.Send("QRYORD", "OQ9"))
+        Sql("UPDATE orderi SET remark = 'no\ice' WHERE tblname = 'OQ1' AND itemname = 'B'")
+        Assert.Contains("""remark"":""no\\ice""", Env.Send("QRYORD", "OQ1"))
+
     End Sub
 
     <Fact>
@@ -219,7 +222,16 @@ Public Class ServerOrderTests
     End Sub
 
     <Fact>
+    Public Sub ORDERB_C1_counts_only_item_lines_against_the_item_limit()
+        Table("OC10", 78, "9")
+        Dim a() As String = Enumerable.Range(1, 10).Select(Function(i) Itm(1, "N" & i, "S1", 10, 1, "", "KA")).ToArray()
+        Assert.Equal("TESTORDERB00000000", SendWith("msCustCode", "C1", "ORDERB01" & Order("OC10", 100, a) & ";")(0))
+        Assert.Equal("10", Sql("SELECT count(*) FROM orderi WHERE tblname = 'OC10'"))
+    End Sub
+
+    <Fact>
     Public Sub PassCodeCheck_opens_with_a_code_that_orders_must_bring()
+
         Table("PC1", 79, "5")
         Assert.Equal("TESTOPNTBL00000000", SendWith("msPassCodeCheck", "Y", "OPNTBL01M" & vbTab & "PC1" & vbTab & "2")(0))
         Dim sCode As String = CStr(CLng("5" & Right(Sql("SELECT paramvalue FROM xxparam WHERE paramid = 'OPDATE'"), 2) & "79") * 3)
