@@ -16,8 +16,6 @@ Partial Public Class frmTM88
     ''' command has been sent. The printer handle is closed on every exit path.
     ''' </summary>
     Function PrintPack58mm(ByVal psOrderPID As String, ByVal psOrderTime As String, ByVal psPackPrinter As String) As Boolean
-        Const ESC As String = Chr(27)
-        Const GS As String = Chr(28)
         Dim llDev As IntPtr
         '
         On Error GoTo Err_Handler
@@ -168,7 +166,7 @@ Partial Public Class frmTM88
 
         vStr = ESC & "!0"
         EP_Put(psPackPrinter, llDev, vStr)
-        vStr = GS & "!" & Chr(12)
+        vStr = FS & "!" & Chr(12)
         EP_Put(psPackPrinter, llDev, vStr)
 
         vStr = _T("  <打包單>   ", "")
@@ -194,7 +192,7 @@ Partial Public Class frmTM88
 
         vStr = ESC & "!" & Chr(0)   ' Normal CharSize(12*24)
         EP_Put(psPackPrinter, llDev, vStr)
-        vStr = GS & "!" & Chr(0)    ' Normal Width
+        vStr = FS & "!" & Chr(0)    ' Normal Width
         EP_Put(psPackPrinter, llDev, vStr)
         '
         EP_Put(psPackPrinter, llDev, vbCrLf)
@@ -212,7 +210,7 @@ Partial Public Class frmTM88
         If vDbFlag = "Y" Then
             vStr = ESC & "!" & Chr(16)  'double High
             EP_Put(psPackPrinter, llDev, vStr)
-            vStr = GS & "!" & Chr(08)   'double WIDTH
+            vStr = FS & "!" & Chr(08)   'double WIDTH
             EP_Put(psPackPrinter, llDev, vStr)
         End If
 
@@ -278,7 +276,7 @@ Partial Public Class frmTM88
 
         vStr = ESC & "!" & Chr(0) '標準字型
         EP_Put(psPackPrinter, llDev, vStr)
-        vStr = GS & "!" & Chr(0)
+        vStr = FS & "!" & Chr(0)
         EP_Put(psPackPrinter, llDev, vStr)
         vStr = "----------------------------"
         EP_Put(psPackPrinter, llDev, vStr & vbCrLf)
@@ -293,7 +291,7 @@ Partial Public Class frmTM88
         '
         vStr = ESC & "!" & " "      '8 Lines Per Inch with Expand (1/8英吋 放大1倍高度及寬度)
         EP_Put(psPackPrinter, llDev, vStr)
-        vStr = GS & "!" & Chr(4)    'Width Magnify x 2
+        vStr = FS & "!" & Chr(4)    'Width Magnify x 2
         EP_Put(psPackPrinter, llDev, vStr)
         '
         If mvPackSumKPTYPE = "Y" Then
@@ -341,7 +339,7 @@ Partial Public Class frmTM88
 
         vStr = ESC & "!" & Chr(0)
         EP_Put(psPackPrinter, llDev, vStr)
-        vStr = GS & "!" & Chr(0)
+        vStr = FS & "!" & Chr(0)
         EP_Put(psPackPrinter, llDev, vStr)
 
         vStr = ESC & "3F"            ' 1/8 Inch line spacing
@@ -351,7 +349,7 @@ Partial Public Class frmTM88
         If msPrintOrderTotal = "Y" Then
             vStr = ESC & "!0"
             EP_Put(psPackPrinter, llDev, vStr)
-            vStr = GS & "!" & Chr(12)
+            vStr = FS & "!" & Chr(12)
             EP_Put(psPackPrinter, llDev, vStr)
             ' The subtotal is padded to PASSTHROUGH (19) columns, which right-aligns it at the
             ' enlarged size.
@@ -359,7 +357,7 @@ Partial Public Class frmTM88
             EP_Put(psPackPrinter, llDev, vStr & vbCrLf)
             vStr = ESC & "!" & Chr(0) '標準字型
             EP_Put(psPackPrinter, llDev, vStr)
-            vStr = GS & "!" & Chr(0)
+            vStr = FS & "!" & Chr(0)
             EP_Put(psPackPrinter, llDev, vStr)
         End If
 
@@ -418,7 +416,7 @@ Partial Public Class frmTM88
 
                 vStr = ESC & "!" & " "      '8 Lines Per Inch with Expand (1/8英吋 放大1倍高度及寬度)
                 EP_Put(psPackPrinter, llDev, vStr)
-                vStr = GS & "!" & Chr(4)    'Width Magnify x 2
+                vStr = FS & "!" & Chr(4)    'Width Magnify x 2
                 EP_Put(psPackPrinter, llDev, vStr)
 
                 vStr = _T("客戶：", "") & custName
@@ -433,7 +431,7 @@ Partial Public Class frmTM88
                 '
                 vStr = ESC & "!" & Chr(0)
                 EP_Put(psPackPrinter, llDev, vStr)
-                vStr = GS & "!" & Chr(0)
+                vStr = FS & "!" & Chr(0)
                 EP_Put(psPackPrinter, llDev, vStr)
             End If
         End If
@@ -453,7 +451,7 @@ Partial Public Class frmTM88
         EP_Put(psPackPrinter, llDev, vStr & vbCrLf)
 
         ' GS V 1 cuts the paper. Success is set only after the cut has been sent.
-        vStr = Chr(29) & "V" & Chr(1)      ' Cut Paper
+        vStr = GS & "V" & Chr(1)      ' Cut Paper
         EP_Put(psPackPrinter, llDev, vStr)
         DoEvents()
         PrintPack58mm = True
