@@ -80,12 +80,12 @@ Partial Public Class frmTM88
 		End If
 		
 		' reset port
-		vLineTotal = Chr(27) & "@"
+		vLineTotal = ESC & "@"
 		PortPut(ILPT0, vLineTotal)
 		Call Pause(0.5)
 		Call DoEvents()
 		
-		vLineTotal = Chr(27) & "a" & Chr(0)
+		vLineTotal = ESC & "a" & Chr(0)
 		PortPut(ILPT0, vLineTotal)
 		
 		vSQL = "SELECT *"
@@ -217,17 +217,17 @@ Partial Public Class frmTM88
 			End If
 		End If
 		
-		vLineTotal = Chr(27) & "!" & Chr(48)
+		vLineTotal = ESC & "!" & Chr(48)
 		PortPut(ILPT0, vLineTotal)
-		vLineTotal = Chr(28) & "!" & Chr(12)
+		vLineTotal = FS & "!" & Chr(12)
 		PortPut(ILPT0, vLineTotal)
 		vLineTotal = ""
 		PortPut(ILPT0, vLineTotal)
-		vLineTotal = Chr(27) & " " & Chr(1)
+		vLineTotal = ESC & " " & Chr(1)
 		PortPut(ILPT0, vLineTotal)
 		If gvCustApp = "A1" Then
 		Else
-			vLineTotal = Chr(29) & "B" & Chr(1)
+			vLineTotal = GS & "B" & Chr(1)
 			PortPut(ILPT0, vLineTotal)
 		End If
 		
@@ -242,16 +242,16 @@ Partial Public Class frmTM88
 		If mvPrintCheckCustName = "Y" Then
 			vLineTotal = "" & gCustName & ""
 			PortPut(ILPT0, vLineTotal & vbCrLf)
-			vLineTotal = Chr(29) & "B" & Chr(0)
+			vLineTotal = GS & "B" & Chr(0)
 			PortPut(ILPT0, vLineTotal)
-			vLineTotal = Chr(27) & "!" & Chr(0)
+			vLineTotal = ESC & "!" & Chr(0)
 			PortPut(ILPT0, vLineTotal)
-			vLineTotal = Chr(28) & "!" & Chr(0)
+			vLineTotal = FS & "!" & Chr(0)
 			PortPut(ILPT0, vLineTotal)
 			PortPut(ILPT0, vbCrLf)
-			vLineTotal = Chr(27) & "!" & Chr(48)
+			vLineTotal = ESC & "!" & Chr(48)
 			PortPut(ILPT0, vLineTotal)
-			vLineTotal = Chr(28) & "!" & Chr(12)
+			vLineTotal = FS & "!" & Chr(12)
 			PortPut(ILPT0, vLineTotal)
 			If mvPrintCheckNoTblName = "Y" Then
 			Else
@@ -273,17 +273,17 @@ Partial Public Class frmTM88
 				End If
 				PortPut(ILPT0, vLineTotal & vbCrLf)
 			End If
-			vLineTotal = Chr(29) & "B" & Chr(0)
+			vLineTotal = GS & "B" & Chr(0)
 			PortPut(ILPT0, vLineTotal)
 		End If
 		
 		'reset port
-		vLineTotal = Chr(27) & "!" & Chr(0)
+		vLineTotal = ESC & "!" & Chr(0)
 		PortPut(ILPT0, vLineTotal)
-		vLineTotal = Chr(28) & "!" & Chr(0)
+		vLineTotal = FS & "!" & Chr(0)
 		PortPut(ILPT0, vLineTotal)
 		PortPut(ILPT0, vbCrLf)
-		vLineTotal = Chr(27) & "3" & Chr(70)
+		vLineTotal = ESC & "3" & Chr(70)
 		PortPut(ILPT0, vLineTotal)
 		
 		vTaxSerial0 = ""
@@ -394,9 +394,9 @@ Partial Public Class frmTM88
 			vLineTotal = _T("發票號碼", "") & ": " & vInvNo
 			PortPut(ILPT0, vLineTotal & vbCrLf)
 		End If
-		vLineTotal = Chr(27) & "!" & Chr(0)
+		vLineTotal = ESC & "!" & Chr(0)
 		PortPut(ILPT0, vLineTotal)
-		vLineTotal = Chr(27) & "3" & Chr(20)
+		vLineTotal = ESC & "3" & Chr(20)
 		PortPut(ILPT0, vLineTotal)
 		vLineTotal = "---------------------------------------"
 		PortPut(ILPT0, vLineTotal & vbCrLf)
@@ -404,7 +404,7 @@ Partial Public Class frmTM88
 		PortPut(ILPT0, vLineTotal & vbCrLf)
 		vLineTotal = "---------------------------------------"
 		PortPut(ILPT0, vLineTotal & vbCrLf)
-		vLineTotal = Chr(27) & "3" & Chr(70)
+		vLineTotal = ESC & "3" & Chr(70)
 		PortPut(ILPT0, vLineTotal)
 		
 		vTotQty = 0
@@ -641,11 +641,11 @@ Next2:
 			End While
 		End If
 		
-		vLineTotal = Chr(27) & "!" & Chr(0)
+		vLineTotal = ESC & "!" & Chr(0)
 		PortPut(ILPT0, vLineTotal)
-		vLineTotal = Chr(28) & "!" & Chr(0)
+		vLineTotal = FS & "!" & Chr(0)
 		PortPut(ILPT0, vLineTotal)
-		vLineTotal = Chr(27) & "3" & Chr(20)
+		vLineTotal = ESC & "3" & Chr(20)
 		PortPut(ILPT0, vLineTotal)
 		vLineTotal = "---------------------------------------"
 		PortPut(ILPT0, vLineTotal & vbCrLf)
@@ -654,7 +654,7 @@ Next2:
 			vLineTotal = "                  <" & _T("合計", "") & ": " & vTotQty & _T("份", "") & ">"
 			PortPut(ILPT0, vLineTotal & vbCrLf)
 		End If
-		vLineTotal = Chr(27) & "3" & Chr(70)
+		vLineTotal = ESC & "3" & Chr(70)
 		PortPut(ILPT0, vLineTotal)
 		If vTotDeductAmt <> 0 Then
 			vLineTotal = _T("消費額", "") & ": " & FixLenRight(Format(vOrderAmt - vTotDeductAmt, gAmtFmt), 8) & _T("元", "")
@@ -669,15 +669,15 @@ Next2:
 			PortPut(ILPT0, vLineTotal)
 		End If
 		If GetSetting("AP7", "KP", "chkPrintSalesTotal", "") = "Y" Then
-			vLineTotal = Chr(27) & "!" & Chr(32)
+			vLineTotal = ESC & "!" & Chr(32)
 			PortPut(ILPT0, vLineTotal)
-			vLineTotal = Chr(28) & "!" & Chr(4)
+			vLineTotal = FS & "!" & Chr(4)
 			PortPut(ILPT0, vLineTotal)
 			vLineTotal = _T("應收金額", "") & ": " & Format(vOrderAmt - vTotDeductAmt + vService, gAmtFmt) & _T("元", "")
 			PortPut(ILPT0, vLineTotal & vbCrLf)
-			vLineTotal = Chr(27) & "!" & Chr(0)
+			vLineTotal = ESC & "!" & Chr(0)
 			PortPut(ILPT0, vLineTotal)
-			vLineTotal = Chr(28) & "!" & Chr(0)
+			vLineTotal = FS & "!" & Chr(0)
 			PortPut(ILPT0, vLineTotal)
 			vLineTotal = "-------------------------------------"
 			PortPut(ILPT0, vLineTotal & vbCrLf)
@@ -730,19 +730,19 @@ Next2:
 				PortPut(ILPT0, vLineTotal)
 			End If
 		End If
-		vLineTotal = Chr(27) & "d" & Chr(1)
+		vLineTotal = ESC & "d" & Chr(1)
 		PortPut(ILPT0, vLineTotal)
 		
-		vLineTotal = Chr(27) & "!" & Chr(48)
+		vLineTotal = ESC & "!" & Chr(48)
 		PortPut(ILPT0, vLineTotal)
-		vLineTotal = Chr(28) & "!" & Chr(12)
+		vLineTotal = FS & "!" & Chr(12)
 		PortPut(ILPT0, vLineTotal)
 		vLineTotal = _T("總金額", "") & ": " & Format(vAmt, gAmtFmt) & _T("元", "")
 		vLineTotal = FixLenRight(vLineTotal, PASSTHROUGH)
 		PortPut(ILPT0, vLineTotal & vbCrLf)
-		vLineTotal = Chr(27) & "!" & Chr(0)
+		vLineTotal = ESC & "!" & Chr(0)
 		PortPut(ILPT0, vLineTotal)
-		vLineTotal = Chr(28) & "!" & Chr(0)
+		vLineTotal = FS & "!" & Chr(0)
 		PortPut(ILPT0, vLineTotal)
 		PortPut(ILPT0, vbCrLf)
 		
@@ -824,15 +824,15 @@ Next2:
 			PortPut(ILPT0, vbCrLf)
 			vLineTotal = vCheckNoTime
 			PortPut(ILPT0, vLineTotal & vbCrLf)
-			vLineTotal = Chr(27) & "!" & Chr(12)
+			vLineTotal = ESC & "!" & Chr(12)
 			PortPut(ILPT0, vLineTotal)
-			vLineTotal = Chr(28) & "!" & Chr(4)
+			vLineTotal = FS & "!" & Chr(4)
 			PortPut(ILPT0, vLineTotal)
 			vLineTotal = mvSlipRemark
 			PortPut(ILPT0, vLineTotal & vbCrLf)
-			vLineTotal = Chr(27) & "!" & Chr(0)
+			vLineTotal = ESC & "!" & Chr(0)
 			PortPut(ILPT0, vLineTotal)
-			vLineTotal = Chr(28) & "!" & Chr(0)
+			vLineTotal = FS & "!" & Chr(0)
 			PortPut(ILPT0, vLineTotal)
 		ElseIf vCheckNoTime <> "" Or mvSlipRemark <> "" Then
 			PortPut(ILPT0, vbCrLf)
@@ -856,11 +856,11 @@ Next2:
 			PortPut(ILPT0, vLineTotal & vbCrLf)
 		End If
 		
-		vLineTotal = Chr(28) & "S" & Chr(0) & Chr(0)
+		vLineTotal = FS & "S" & Chr(0) & Chr(0)
 		PortPut(ILPT0, vLineTotal)
-		vLineTotal = Chr(27) & "d" & Chr(4)
+		vLineTotal = ESC & "d" & Chr(4)
 		PortPut(ILPT0, vLineTotal)
-		vLineTotal = Chr(29) & "V" & Chr(1)
+		vLineTotal = GS & "V" & Chr(1)
 		PortPut(ILPT0, vLineTotal)
 		TM_LPTCheck = True
 		

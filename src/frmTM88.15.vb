@@ -131,11 +131,11 @@ Partial Public Class frmTM88
             GoTo EndProc
         End If
 
-        sTmp = Chr(27) & "@"   ' Reset
+        sTmp = ESC & "@"   ' Reset
         EP_Put(pvPrinter, mhPrinter, sTmp)
         Pause(0.5)
         DoEvents()
-        sTmp = Chr(27) & Chr(97) & vbNullChar
+        sTmp = ESC & Chr(97) & vbNullChar
         EP_Put(pvPrinter, mhPrinter, sTmp)
 
         Dim sOrderUserID As String
@@ -173,13 +173,13 @@ PayorderCopy:
 
         iSvcTime = 0
 
-        sTmp = Chr(27) & Chr(33) & 0  ' font 
+        sTmp = ESC & Chr(33) & 0  ' font 
         EP_Put(pvPrinter, mhPrinter, sTmp)
 
-        sTmp = Chr(28) & Chr(33) & Chr(12)  '      '10 1000 =往下一行有字,11=好一點>大一點真正
+        sTmp = FS & Chr(33) & Chr(12)  '      '10 1000 =往下一行有字,11=好一點>大一點真正
         EP_Put(pvPrinter, mhPrinter, sTmp)
 
-        sTmp = Chr(27) & Chr(97) & Chr(1)     ' Alignment middle
+        sTmp = ESC & Chr(97) & Chr(1)     ' Alignment middle
         EP_Put(pvPrinter, mhPrinter, sTmp)
 
         Dim sSvcType1 As String
@@ -223,19 +223,19 @@ PayorderCopy:
 
         EP_Put(pvPrinter, mhPrinter, sTmp & vbNewLine)
 
-        sTmp = Chr(27) & Chr(33) & Chr(0)  ' Font 
+        sTmp = ESC & Chr(33) & Chr(0)  ' Font 
         EP_Put(pvPrinter, mhPrinter, sTmp)
-        sTmp = Chr(28) & Chr(33) & Chr(0)  ' Font 
+        sTmp = FS & Chr(33) & Chr(0)  ' Font 
         EP_Put(pvPrinter, mhPrinter, sTmp)
 
         EP_Put(pvPrinter, mhPrinter, vbNewLine)
 
-        sTmp = Chr(27) & Chr(97) & Chr(0)     ' Alignment Left
+        sTmp = ESC & Chr(97) & Chr(0)     ' Alignment Left
         EP_Put(pvPrinter, mhPrinter, sTmp)
 
         sTmp = ""
         EP_Put(pvPrinter, mhPrinter, sTmp)
-        sTmp = Chr(27) & Chr(32) & Chr(1)    '字符行間距
+        sTmp = ESC & Chr(32) & Chr(1)    '字符行間距
         EP_Put(pvPrinter, mhPrinter, sTmp)
         EP_SetSpace(pvPrinter, mhPrinter)
 
@@ -258,13 +258,13 @@ PayorderCopy:
 
         sXXCode = GetSetting("AP7", "KP", "EscP_DH", "")
         If sXXCode = "Y" Then
-            sTmp = Chr(27) & Chr(33) & Chr(16)
+            sTmp = ESC & Chr(33) & Chr(16)
             EP_Put(pvPrinter, mhPrinter, sTmp)
 
-            sTmp = Chr(28) & Chr(33) & Chr(8)
+            sTmp = FS & Chr(33) & Chr(8)
             EP_Put(pvPrinter, mhPrinter, sTmp)
 
-            sTmp = Chr(27) & Chr(51) & Chr(70)
+            sTmp = ESC & Chr(51) & Chr(70)
             EP_Put(pvPrinter, mhPrinter, sTmp)
         End If
 
@@ -424,9 +424,9 @@ PayorderCopy:
             rs.MoveNext()
         End While
 
-        sTmp = Chr(27) & Chr(33) & Chr(0)  ' Font 
+        sTmp = ESC & Chr(33) & Chr(0)  ' Font 
         EP_Put(pvPrinter, mhPrinter, sTmp)
-        sTmp = Chr(28) & Chr(33) & Chr(0)  ' Font 
+        sTmp = FS & Chr(33) & Chr(0)  ' Font 
         EP_Put(pvPrinter, mhPrinter, sTmp)
 
         sTmp = "---------------------------------------"
@@ -445,17 +445,17 @@ PayorderCopy:
                     sTmp = "  " & _T("服務費", "") & ": " & Format(iSvcTime, gAmtFmt) & _T("元", "")
                     EP_Put(pvPrinter, mhPrinter, sTmp & vbNewLine)
 
-                    sTmp = Chr(27) & Chr(33) & 0  ' Font 
+                    sTmp = ESC & Chr(33) & 0  ' Font 
                     EP_Put(pvPrinter, mhPrinter, sTmp)
-                    sTmp = Chr(28) & Chr(33) & Chr(12)  ' Font Big 
+                    sTmp = FS & Chr(33) & Chr(12)  ' Font Big 
                     EP_Put(pvPrinter, mhPrinter, sTmp)
 
                     sTmp = "    " & _T("合計", "") & ": " & Format(dTotalAmt + iSvcTime, gAmtFmt) & _T("元", "")
                     EP_Put(pvPrinter, mhPrinter, sTmp & vbNewLine)
 
-                    sTmp = Chr(27) & Chr(33) & Chr(0)  ' Font 
+                    sTmp = ESC & Chr(33) & Chr(0)  ' Font 
                     EP_Put(pvPrinter, mhPrinter, sTmp)
-                    sTmp = Chr(28) & Chr(33) & Chr(0)  ' Font 
+                    sTmp = FS & Chr(33) & Chr(0)  ' Font 
                     EP_Put(pvPrinter, mhPrinter, sTmp)
 
 
@@ -479,26 +479,26 @@ PayorderCopy:
                         EP_Put(pvPrinter, mhPrinter, sTmp & vbNewLine)
                     End If
 
-                    sTmp = Chr(27) & Chr(33) & 0  ' Font 
+                    sTmp = ESC & Chr(33) & 0  ' Font 
                     EP_Put(pvPrinter, mhPrinter, sTmp)
-                    sTmp = Chr(28) & Chr(33) & Chr(12)  ' Font Big 
+                    sTmp = FS & Chr(33) & Chr(12)  ' Font Big 
                     EP_Put(pvPrinter, mhPrinter, sTmp)
 
                     vTotal = iSpa + iSvcTime + iDeductAmt
                     sTmp = "    " & _T("合計", "") & ": " & Format(vTotal, gAmtFmt) & _T("元", "")
                     EP_Put(pvPrinter, mhPrinter, sTmp & vbNewLine)
 
-                    sTmp = Chr(27) & Chr(33) & Chr(0)  ' Font 
+                    sTmp = ESC & Chr(33) & Chr(0)  ' Font 
                     EP_Put(pvPrinter, mhPrinter, sTmp)
-                    sTmp = Chr(28) & Chr(33) & Chr(0)  ' Font 
+                    sTmp = FS & Chr(33) & Chr(0)  ' Font 
                     EP_Put(pvPrinter, mhPrinter, sTmp)
                 End If
 
             Else
 
-                sTmp = Chr(27) & Chr(33) & 0    ' Font
+                sTmp = ESC & Chr(33) & 0    ' Font
                 EP_Put(pvPrinter, mhPrinter, sTmp)
-                sTmp = Chr(28) & Chr(33) & Chr(12)   '12 doubleheight
+                sTmp = FS & Chr(33) & Chr(12)   '12 doubleheight
                 EP_Put(pvPrinter, mhPrinter, sTmp)
 
                 dTotalAmt = Int(dTotalAmt)
@@ -506,9 +506,9 @@ PayorderCopy:
                 sTmp = FixLenRight(_T("小計", "") & ":" & Format(dTotalAmt, gAmtFmt) & _T("元", ""), 39)
                 EP_Put(pvPrinter, mhPrinter, sTmp & vbNewLine)
 
-                sTmp = Chr(27) & Chr(33) & Chr(0)    ' Font 
+                sTmp = ESC & Chr(33) & Chr(0)    ' Font 
                 EP_Put(pvPrinter, mhPrinter, sTmp)
-                sTmp = Chr(28) & Chr(33) & Chr(0)
+                sTmp = FS & Chr(33) & Chr(0)
                 EP_Put(pvPrinter, mhPrinter, sTmp)
             End If
 
@@ -525,9 +525,9 @@ PayorderCopy:
         End If
 
         If mvChkLPTRemarkDW = "Y" Then
-            sTmp = Chr(27) & Chr(33) & Chr(12) ' Font 
+            sTmp = ESC & Chr(33) & Chr(12) ' Font 
             EP_Put(pvPrinter, mhPrinter, sTmp)
-            sTmp = Chr(28) & Chr(33) & Chr(4)   ' Font 
+            sTmp = FS & Chr(33) & Chr(4)   ' Font 
             EP_Put(pvPrinter, mhPrinter, sTmp)
             EP_Put(pvPrinter, mhPrinter, vbNewLine)
             sTmp = "" & mvSlipRemark
@@ -541,7 +541,7 @@ PayorderCopy:
             EP_Put(pvPrinter, mhPrinter, sTmp & vbNewLine)
         End If
 
-        sTmp = Chr(29) & "V" & Chr(1)           ' 切紙
+        sTmp = GS & "V" & Chr(1)           ' 切紙
         EP_Put(pvPrinter, mhPrinter, sTmp)
         DoEvents()
 

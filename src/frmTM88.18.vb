@@ -126,17 +126,17 @@ Partial Public Class frmTM88
         End If
 
         ' Re-Set
-        value = Chr(27) & "@" : EP_Put(psPackPrinter, hPrinter, value)
+        value = ESC & "@" : EP_Put(psPackPrinter, hPrinter, value)
         ' ESC @ resets the printer. The pause comes before any formatting command is sent.
         Pause(0.5) : DoEvents()
 
         ' ESC a 0 left-aligns. ESC ! 48 and FS ! 12 set double width and double height for
         ' single-byte and Kanji text.
-        value = Chr(27) & "a" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
+        value = ESC & "a" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
         ' Chr Size
-        value = Chr(27) & "!" & Chr(48) : EP_Put(psPackPrinter, hPrinter, value)
+        value = ESC & "!" & Chr(48) : EP_Put(psPackPrinter, hPrinter, value)
 
-        value = Chr(28) & "!" & Chr(12) : EP_Put(psPackPrinter, hPrinter, value)
+        value = FS & "!" & Chr(12) : EP_Put(psPackPrinter, hPrinter, value)
 
         ' item Head
         value = _T("  <打包單>   ", "") : EP_Put(psPackPrinter, hPrinter, value & vbCrLf & vbCrLf)
@@ -161,8 +161,8 @@ Partial Public Class frmTM88
             End If
         End If
 
-        value = Chr(27) & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
-        value = Chr(28) & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
+        value = ESC & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
+        value = FS & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
 
         EP_Put(psPackPrinter, hPrinter, vbCrLf)
 
@@ -179,8 +179,8 @@ Partial Public Class frmTM88
         ' after the loop.
         value1 = GetSetting("AP7", "KP", "EscP_DH", "")
         If value1 = "Y" Then
-            value = Chr(27) & "!" & Chr(16) : EP_Put(psPackPrinter, hPrinter, value)
-            value = Chr(28) & "!" & Chr(8) : EP_Put(psPackPrinter, hPrinter, value)
+            value = ESC & "!" & Chr(16) : EP_Put(psPackPrinter, hPrinter, value)
+            value = FS & "!" & Chr(8) : EP_Put(psPackPrinter, hPrinter, value)
         End If
 
         Dim vDspItemCnt As Object
@@ -256,8 +256,8 @@ Partial Public Class frmTM88
             rs.MoveNext()
         Loop
 
-        value = Chr(27) & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
-        value = Chr(28) & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
+        value = ESC & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
+        value = FS & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
 
         value = "---------------------------------------"
         EP_Put(psPackPrinter, hPrinter, value & vbCrLf)
@@ -274,8 +274,8 @@ Partial Public Class frmTM88
 
         ' The space character is parameter byte 32, which gives double width. FS ! 4 does the same
         ' for Kanji text.
-        value = Chr(27) & "! " : EP_Put(psPackPrinter, hPrinter, value)
-        value = Chr(28) & "!" & Chr(4) : EP_Put(psPackPrinter, hPrinter, value)
+        value = ESC & "! " : EP_Put(psPackPrinter, hPrinter, value)
+        value = FS & "!" & Chr(4) : EP_Put(psPackPrinter, hPrinter, value)
 
         ' This query gives a count per kitchen department instead of the single total. It excludes
         ' the same A1/AN/T1/TN types that the loop leaves out of its count.
@@ -330,28 +330,28 @@ Partial Public Class frmTM88
             EP_Put(psPackPrinter, hPrinter, value & vbCrLf)
         End If
 
-        value = Chr(27) & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
-        value = Chr(28) & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
+        value = ESC & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
+        value = FS & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
 
         ' ESC 3 sets the line spacing in dots, here 70. It is set to 100 again before the customer
         ' block.
-        value = Chr(27) & "3" & Chr(70) : EP_Put(psPackPrinter, hPrinter, value)
+        value = ESC & "3" & Chr(70) : EP_Put(psPackPrinter, hPrinter, value)
 
         If msPrintOrderTotal = "Y" Then
-            value = Chr(27) & "!" & Chr(48) : EP_Put(psPackPrinter, hPrinter, value)
-            value = Chr(28) & "!" & Chr(12) : EP_Put(psPackPrinter, hPrinter, value)
+            value = ESC & "!" & Chr(48) : EP_Put(psPackPrinter, hPrinter, value)
+            value = FS & "!" & Chr(12) : EP_Put(psPackPrinter, hPrinter, value)
 
             value = _T("小計:", "") & FormatFS(vDspQty, gAmtFmt) & _T("元", "")
             ' The subtotal is printed at double width, so it is right-aligned in 19 columns.
             value = FixLenRight(value, PASSTHROUGH)
             EP_Put(psPackPrinter, hPrinter, value & vbCrLf)
 
-            value = Chr(27) & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
-            value = Chr(28) & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
+            value = ESC & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
+            value = FS & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
         End If
 
         value = "" : EP_Put(psPackPrinter, hPrinter, value & vbCrLf)
-        value = Chr(27) & "3" & Chr(100) : EP_Put(psPackPrinter, hPrinter, value)
+        value = ESC & "3" & Chr(100) : EP_Put(psPackPrinter, hPrinter, value)
 
         Dim vTagOrderNotes As Object
         Dim vSalutation As Object
@@ -410,16 +410,16 @@ Partial Public Class frmTM88
                 End If
 
 
-                value = Chr(27) & "! " : EP_Put(psPackPrinter, hPrinter, value)
-                value = Chr(28) & "!" & Chr(4) : EP_Put(psPackPrinter, hPrinter, value)
+                value = ESC & "! " : EP_Put(psPackPrinter, hPrinter, value)
+                value = FS & "!" & Chr(4) : EP_Put(psPackPrinter, hPrinter, value)
 
                 value = _T("客戶：", "") & vSalutation : EP_Put(psPackPrinter, hPrinter, value & vbCrLf)
                 value = _T("電話：", "") & vTelNO : EP_Put(psPackPrinter, hPrinter, value & vbCrLf)
                 value = _T("地址：", "") & vTelMob & " " & vFloor : EP_Put(psPackPrinter, hPrinter, value & vbCrLf)
                 value = _T("備註：", "") & vTagOrderNotes : EP_Put(psPackPrinter, hPrinter, value & vbCrLf)
 
-                value = Chr(27) & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
-                value = Chr(28) & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
+                value = ESC & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
+                value = FS & "!" & Chr(0) : EP_Put(psPackPrinter, hPrinter, value)
             End If
 
         End If
@@ -434,7 +434,7 @@ Partial Public Class frmTM88
         ' The date is formatted with gCalendar.
         value = FormatFS(CStr(Date.Today), gCalendar) : EP_Put(psPackPrinter, hPrinter, value & vbCrLf)
         ' GS V 1 does a partial cut.
-        value = Chr(29) & "V" & Chr(1) : EP_Put(psPackPrinter, hPrinter, value)
+        value = GS & "V" & Chr(1) : EP_Put(psPackPrinter, hPrinter, value)
         DoEvents()
         PrintPackESC = True
 

@@ -190,14 +190,14 @@ Partial Public Class frmTM88
         ' Print 
         '=================================
         'restart printer
-        vCmd = Chr(27) & "@" '27 64 
+        vCmd = ESC & "@" '27 64 
         EP_Put(pvKPortPrinter, vHandle, vCmd)
         ' The pause gives the printer time to finish its reset before more bytes arrive.
         Pause(0.5)
         DoEvents()
         '---
         'align left
-        vCmd = Chr(27) & "a" & Chr(0)  '27 97 0
+        vCmd = ESC & "a" & Chr(0)  '27 97 0
         EP_Put(pvKPortPrinter, vHandle, vCmd)
         '---------------------
         'print out header
@@ -224,9 +224,9 @@ Partial Public Class frmTM88
         End If
 
         ' ESC ! 48 sets double height and width. FS ! 12 does the same for double-byte characters.
-        vCmd = Chr(27) & "!" & Chr(48)  '27 33 48
+        vCmd = ESC & "!" & Chr(48)  '27 33 48
         EP_Put(pvKPortPrinter, vHandle, vCmd)
-        vCmd = Chr(28) & "!" & Chr(12)  '28 33 12
+        vCmd = FS & "!" & Chr(12)  '28 33 12
         EP_Put(pvKPortPrinter, vHandle, vCmd)
         vCmd = " "
         EP_Put(pvKPortPrinter, vHandle, vCmd & Chr(13) & Chr(10) & Chr(13) & Chr(10))
@@ -239,15 +239,15 @@ Partial Public Class frmTM88
             EP_Put(pvKPortPrinter, vHandle, vCmd & Chr(13) & Chr(10) & Chr(13) & Chr(10))
         End If
         ' The order number is centred, then alignment and size go back to left and normal.
-        vCmd = Chr(27) & "a" & Chr(1)  '27 97 1
+        vCmd = ESC & "a" & Chr(1)  '27 97 1
         EP_Put(pvKPortPrinter, vHandle, vCmd)
         vCmd = vOrderPID
         EP_Put(pvKPortPrinter, vHandle, vCmd & Chr(13) & Chr(10))
-        vCmd = Chr(27) & "a" & Chr(0)  '27 97 0
+        vCmd = ESC & "a" & Chr(0)  '27 97 0
         EP_Put(pvKPortPrinter, vHandle, vCmd)
-        vCmd = Chr(27) & "!" & Chr(0)  '27 33 0
+        vCmd = ESC & "!" & Chr(0)  '27 33 0
         EP_Put(pvKPortPrinter, vHandle, vCmd)
-        vCmd = Chr(28) & "!" & Chr(0)  '28 33 0
+        vCmd = FS & "!" & Chr(0)  '28 33 0
         EP_Put(pvKPortPrinter, vHandle, vCmd)
 
         EP_Put(pvKPortPrinter, vHandle, Chr(13) & Chr(10))
@@ -267,10 +267,10 @@ Partial Public Class frmTM88
 
         ' With EscP_DH set, detail lines print in double height (ESC ! 16, FS ! 8).
         If vKPEscp_DH = "Y" Then
-            vCmd = Chr(27) & "!" & Chr(16)  '27 33 16
+            vCmd = ESC & "!" & Chr(16)  '27 33 16
             EP_Put(pvKPortPrinter, vHandle, vCmd)
 
-            vCmd = Chr(28) & "!" & Chr(8)  '28 33 8
+            vCmd = FS & "!" & Chr(8)  '28 33 8
             EP_Put(pvKPortPrinter, vHandle, vCmd)
         End If
 
@@ -337,9 +337,9 @@ Partial Public Class frmTM88
             vOrderi.MoveNext()
         Loop
         ' Size goes back to normal so the footer does not inherit double height.
-        vCmd = Chr(27) & "!" & Chr(0)  '27 33 0
+        vCmd = ESC & "!" & Chr(0)  '27 33 0
         EP_Put(pvKPortPrinter, vHandle, vCmd)
-        vCmd = Chr(28) & "!" & Chr(0)  '28 33 0
+        vCmd = FS & "!" & Chr(0)  '28 33 0
         EP_Put(pvKPortPrinter, vHandle, vCmd)
         'line
         vCmd = "---------------------------------------"
@@ -351,9 +351,9 @@ Partial Public Class frmTM88
         EP_Put(pvKPortPrinter, vHandle, vCmd & Chr(13) & Chr(10))
 
         If msPrintOrderTotal = "Y" Then
-            vCmd = Chr(27) & "!" & Chr(48)  '27 33 48
+            vCmd = ESC & "!" & Chr(48)  '27 33 48
             EP_Put(pvKPortPrinter, vHandle, vCmd)
-            vCmd = Chr(28) & "!" & Chr(12)  '28 33 12
+            vCmd = FS & "!" & Chr(12)  '28 33 12
             EP_Put(pvKPortPrinter, vHandle, vCmd)
 
 
@@ -365,9 +365,9 @@ Partial Public Class frmTM88
 
             EP_Put(pvKPortPrinter, vHandle, vCmd & Chr(13) & Chr(10))
 
-            vCmd = Chr(27) & "!" & Chr(0)    '27 33 0
+            vCmd = ESC & "!" & Chr(0)    '27 33 0
             EP_Put(pvKPortPrinter, vHandle, vCmd)
-            vCmd = Chr(28) & "!" & Chr(0)    '28 33 0
+            vCmd = FS & "!" & Chr(0)    '28 33 0
             EP_Put(pvKPortPrinter, vHandle, vCmd)
         End If
 
@@ -375,7 +375,7 @@ Partial Public Class frmTM88
         ' This feeds one blank line before the cut.
         EP_Put(pvKPortPrinter, vHandle, vCmd & Chr(13) & Chr(10))
         'cutting
-        vCmd = Chr(29) & "V" & Chr(1)   '29 86 1
+        vCmd = GS & "V" & Chr(1)   '29 86 1
         EP_Put(pvKPortPrinter, vHandle, vCmd)
         DoEvents()
 

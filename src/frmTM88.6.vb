@@ -71,18 +71,18 @@ Partial Public Class frmTM88
 
         ' ESC @ resets the printer to its defaults. It is sent twice, with DoEvents in between,
         ' before any layout command.
-        lvPortStr = Chr(27) & "@" 'Esc & "@"
+        lvPortStr = ESC & "@" 'Esc & "@"
         PortPut(lhPrint, lvPortStr)
         Dim lvLPMode As String = ""
 
         DoEvents()
 
-        lvPortStr = Chr(27) & "@"
+        lvPortStr = ESC & "@"
         PortPut(lhPrint, lvPortStr)
         DoEvents()
 
         ' ESC a 0 sets left justification.
-        lvPortStr = Chr(27) & "a" & Chr(0)
+        lvPortStr = ESC & "a" & Chr(0)
         PortPut(lhPrint, lvPortStr)
 
         vSQL = "SELECT *"
@@ -203,12 +203,12 @@ Partial Public Class frmTM88
             lvChkNo = pvCheckNo
 
             'Print header
-            lvPortStr = Chr(27) & "!0"
+            lvPortStr = ESC & "!0"
             PortPut(lhPrint, lvPortStr)
-            lvPortStr = Chr(28) & "!" & Chr(12)
+            lvPortStr = FS & "!" & Chr(12)
             PortPut(lhPrint, lvPortStr)
 
-            lvPortStr = Chr(27) & "a" & Chr(0)
+            lvPortStr = ESC & "a" & Chr(0)
             PortPut(lhPrint, lvPortStr)
             ' When msPrintNoSeqNo is "Y", the table sequence is left out of the heading.
             If msPrintNoSeqNo = "Y" Then
@@ -219,24 +219,24 @@ Partial Public Class frmTM88
 
             PortPut(lhPrint, lvPortStr)
 
-            lvPortStr = Chr(27) & "d" & Chr(1)
+            lvPortStr = ESC & "d" & Chr(1)
             PortPut(lhPrint, lvPortStr)
 
-            lvPortStr = Chr(27) & "!" & Chr(0)
+            lvPortStr = ESC & "!" & Chr(0)
             PortPut(lhPrint, lvPortStr)
-            lvPortStr = Chr(28) & "!" & Chr(0)
+            lvPortStr = FS & "!" & Chr(0)
             PortPut(lhPrint, lvPortStr)
 
-            lvPortStr = Chr(27) & "a" & Chr(0)
+            lvPortStr = ESC & "a" & Chr(0)
             PortPut(lhPrint, lvPortStr)
             ' ESC 3 "F" sets line spacing to 70 units. FS S 0 2 sets Kanji spacing, and ESC SP 1
             ' adds one unit to the right of each ANK character.
-            lvPortStr = Chr(27) & "3" & "F"
+            lvPortStr = ESC & "3" & "F"
             PortPut(lhPrint, lvPortStr)
-            lvPortStr = Chr(28) & "S" & Chr(0) & Chr(2)
+            lvPortStr = FS & "S" & Chr(0) & Chr(2)
             PortPut(lhPrint, lvPortStr)
 
-            lvPortStr = Chr(27) & " " & Chr(1)
+            lvPortStr = ESC & " " & Chr(1)
             PortPut(lhPrint, lvPortStr)
 
 
@@ -259,7 +259,7 @@ Partial Public Class frmTM88
                 End If
 
 
-                lvPortStr = Chr(27) & "a" & Chr(1)
+                lvPortStr = ESC & "a" & Chr(1)
                 PortPut(lhPrint, lvPortStr)
 
                 lvPortStr = "" & lvHead0 & vbCrLf
@@ -282,7 +282,7 @@ Partial Public Class frmTM88
                     PortPut(lhPrint, lvPortStr)
                 End If
 
-                lvPortStr = Chr(27) & "a" & Chr(0)
+                lvPortStr = ESC & "a" & Chr(0)
                 PortPut(lhPrint, lvPortStr)
 
             End If
@@ -301,12 +301,12 @@ Partial Public Class frmTM88
                 PortPut(lhPrint, lvPortStr & vbCrLf)
             End If
 
-            lvPortStr = Chr(27) & "3" & "F"
+            lvPortStr = ESC & "3" & "F"
             PortPut(lhPrint, lvPortStr)
-            lvPortStr = Chr(28) & "S" & Chr(0) & Chr(2)
+            lvPortStr = FS & "S" & Chr(0) & Chr(2)
             PortPut(lhPrint, lvPortStr)
 
-            lvPortStr = Chr(27) & " " & Chr(1)
+            lvPortStr = ESC & " " & Chr(1)
             PortPut(lhPrint, lvPortStr)
             lvPortStr = "----------------------------"
             PortPut(lhPrint, lvPortStr & vbCrLf)
@@ -319,9 +319,9 @@ Partial Public Class frmTM88
             ' restored after the loop.
             lvPapaEscP = GetSetting("AP7", "KP", "EscP_DH", "")
             If lvPapaEscP = "Y" Then
-                lvPortStr = Chr(27) & "!" & Chr(16)
+                lvPortStr = ESC & "!" & Chr(16)
                 PortPut(lhPrint, lvPortStr)
-                lvPortStr = Chr(28) & "!" & Chr(8)
+                lvPortStr = FS & "!" & Chr(8)
                 PortPut(lhPrint, lvPortStr)
             End If
 
@@ -409,9 +409,9 @@ Partial Public Class frmTM88
                 rs1.MoveNext()
             Loop
 
-            lvPortStr = Chr(27) & "!" & Chr(0)
+            lvPortStr = ESC & "!" & Chr(0)
             PortPut(lhPrint, lvPortStr)
-            lvPortStr = Chr(28) & "!" & Chr(0)
+            lvPortStr = FS & "!" & Chr(0)
             PortPut(lhPrint, lvPortStr)
             lvPortStr = "----------------------------"
             PortPut(lhPrint, lvPortStr & vbCrLf)
@@ -440,16 +440,16 @@ Partial Public Class frmTM88
 
             ' The total prints at double width and height. Normal size is set again right after
             ' it.
-            lvPortStr = Chr(27) & "!0"
+            lvPortStr = ESC & "!0"
             PortPut(lhPrint, lvPortStr)
-            lvPortStr = Chr(28) & "!" & Chr(12)
+            lvPortStr = FS & "!" & Chr(12)
             PortPut(lhPrint, lvPortStr)
             lvPortStr = _T("總計", "") & ":" & FormatFS(RowCheckAmt, gAmtFmt) & _T("元", "")
             PortPut(lhPrint, lvPortStr & vbCrLf)
 
-            lvPortStr = Chr(27) & "!" & Chr(0)
+            lvPortStr = ESC & "!" & Chr(0)
             PortPut(lhPrint, lvPortStr)
-            lvPortStr = Chr(28) & "!" & Chr(0)
+            lvPortStr = FS & "!" & Chr(0)
             PortPut(lhPrint, lvPortStr)
 
             If pvChangeMsg <> "" Then
@@ -481,10 +481,10 @@ Partial Public Class frmTM88
 
             ' ESC d 6 feeds six lines before GS V 0 makes a full cut, so the last text clears the
             ' cutter.
-            lvPortStr = Chr(27) & "d" & Chr(6)
+            lvPortStr = ESC & "d" & Chr(6)
             PortPut(lhPrint, lvPortStr)
 
-            lvPortStr = Chr(29) & "V" & Chr(0)
+            lvPortStr = GS & "V" & Chr(0)
             PortPut(lhPrint, lvPortStr)
             ' This is the only place the result becomes True.
             AVM_PrintCheck = True

@@ -157,13 +157,13 @@ Partial Public Class frmTM88
             ' numbering comes later, no slip number is used up.
             If loRs.EOF Then GoTo ExitH
             '沒有*單時, 不要出單
-            lsEscP = Chr(27) + "@" 'Initialize
+            lsEscP = ESC + "@" 'Initialize
             Call EP_Put(pvPrinter, ioEP, lsEscP)
             Call Pause(0.5)
             Call DoEvents()
 
             'Printer Initialize
-            lsEscP = Chr(27) + "a" + Chr(0)
+            lsEscP = ESC + "a" + Chr(0)
             Call EP_Put(pvPrinter, ioEP, lsEscP)
 
             ' The staff ID comes from the first item row because the loop below moves the cursor.
@@ -205,12 +205,12 @@ GoNewCode:
 
             ' ESC ! 48 sets double width and height for single-byte text, and FS ! 12 does the
             ' same for double-byte text.
-            lsEscP = Chr(27) + "!" + Chr(48)  'double width and height
+            lsEscP = ESC + "!" + Chr(48)  'double width and height
             Call EP_Put(pvPrinter, ioEP, lsEscP)
-            lsEscP = Chr(28) + "!" + Chr(12)  'double width and height
+            lsEscP = FS + "!" + Chr(12)  'double width and height
             Call EP_Put(pvPrinter, ioEP, lsEscP)
             'Print Table Name1
-            lsEscP = Chr(27) + "a" + Chr(0)     'Left
+            lsEscP = ESC + "a" + Chr(0)     'Left
             Call EP_Put(pvPrinter, ioEP, lsEscP)
             lvTakeOutNo = ""
 
@@ -245,15 +245,15 @@ GoNewCode:
             Call EP_Put(pvPrinter, ioEP, lsEscP & vbCrLf)
 
             'Cancel Double Width & High
-            lsEscP = Chr(27) + "!" + Chr(0)
+            lsEscP = ESC + "!" + Chr(0)
             Call EP_Put(pvPrinter, ioEP, lsEscP)
-            lsEscP = Chr(28) + "!" + Chr(0)
+            lsEscP = FS + "!" + Chr(0)
             Call EP_Put(pvPrinter, ioEP, lsEscP)
 
             EP_Put(pvPrinter, ioEP, vbCrLf)
 
             'Print Table Name
-            lsEscP = Chr(27) + "a" + Chr(0)     'Left
+            lsEscP = ESC + "a" + Chr(0)     'Left
             Call EP_Put(pvPrinter, ioEP, lsEscP)
 
             If lsRemark <> "" Then
@@ -286,11 +286,11 @@ GoNewCode:
             asPrt = GetSetting("AP7", "KP", "EscP_DH", "")
             If asPrt = "Y" Then
                 'Print Double Height
-                lsEscP = Chr(27) + "!" + Chr(16)
+                lsEscP = ESC + "!" + Chr(16)
                 Call EP_Put(pvPrinter, ioEP, lsEscP)
-                lsEscP = Chr(28) + "!" + Chr(8)    'Double Height
+                lsEscP = FS + "!" + Chr(8)    'Double Height
                 Call EP_Put(pvPrinter, ioEP, lsEscP)
-                lsEscP = Chr(27) + "3" + Chr(70)
+                lsEscP = ESC + "3" + Chr(70)
                 Call EP_Put(pvPrinter, ioEP, lsEscP)
             End If
 
@@ -451,9 +451,9 @@ Skip_Sku:
             End While
             'ESC/P closing
             'Cancel Double Width & High and Black
-            lsEscP = Chr(27) + "!" + Chr(0)
+            lsEscP = ESC + "!" + Chr(0)
             Call EP_Put(pvPrinter, ioEP, lsEscP)
-            lsEscP = Chr(28) + "!" + Chr(0)
+            lsEscP = FS + "!" + Chr(0)
             Call EP_Put(pvPrinter, ioEP, lsEscP)
 
             lsEscP = "------------------------------" '30
@@ -478,9 +478,9 @@ Skip_Sku:
             ' With this switch on, the business date gOPDate prints after the remark. Otherwise
             ' the order's own date prints before it.
             If mvChkLPTRemarkDW = "Y" Then
-                lsEscP = Chr(27) + "!" + Chr(12)
+                lsEscP = ESC + "!" + Chr(12)
                 Call EP_Put(pvPrinter, ioEP, lsEscP)
-                lsEscP = Chr(28) + "!" + Chr(4)
+                lsEscP = FS + "!" + Chr(4)
                 Call EP_Put(pvPrinter, ioEP, lsEscP)
                 EP_Put(pvPrinter, ioEP, vbCrLf)
 
@@ -498,13 +498,13 @@ Skip_Sku:
 
 
             'Cancel Double Width & High and Black
-            lsEscP = Chr(27) + "!" + Chr(0)
+            lsEscP = ESC + "!" + Chr(0)
             Call EP_Put(pvPrinter, ioEP, lsEscP)
-            lsEscP = Chr(28) + "!" + Chr(0)
+            lsEscP = FS + "!" + Chr(0)
             Call EP_Put(pvPrinter, ioEP, lsEscP)
 
             'Cut Paper
-            lsEscP = Chr(29) + "V" + Chr(1)
+            lsEscP = GS + "V" + Chr(1)
             Call EP_Put(pvPrinter, ioEP, lsEscP)
             Call DoEvents()
 

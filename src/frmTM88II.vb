@@ -340,7 +340,7 @@ L1:
         EP_Put(psPrinter, vPOut, vLineMsg)
         ' FS ! sets the print mode for double-byte characters. 12 is 4 + 8, the double-width and
         ' double-height bits.
-        vLineMsg = Chr(28) + "!" + Chr(12)  'Font B雙倍大小
+        vLineMsg = FS + "!" + Chr(12)  'Font B雙倍大小
         EP_Put(psPrinter, vPOut, vLineMsg)
         vLineMsg = "桌:" + pvTblName + vbLf + vbLf
         EP_Put(psPrinter, vPOut, vLineMsg)
@@ -359,7 +359,7 @@ L1:
         EP_Put(psPrinter, vPOut, vLineMsg)
         vLineMsg = ESC + "!" + Chr(0)  'Font A
         EP_Put(psPrinter, vPOut, vLineMsg)
-        vLineMsg = Chr(28) + "!" + Chr(0)  'Font A
+        vLineMsg = FS + "!" + Chr(0)  'Font A
         EP_Put(psPrinter, vPOut, vLineMsg)
         vLineMsg = "請用手機掃描我進行點餐" + vbLf
         EP_Put(psPrinter, vPOut, vLineMsg)
@@ -446,7 +446,7 @@ L1:
         EP_Put(psPrinter, vPOut, vLineMsg)
         vLineMsg = ESC + "!0" 'Font B雙倍大小
         EP_Put(psPrinter, vPOut, vLineMsg)
-        vLineMsg = Chr(28) + "!" + Chr(12)  'Font B雙倍大小
+        vLineMsg = FS + "!" + Chr(12)  'Font B雙倍大小
         EP_Put(psPrinter, vPOut, vLineMsg)
         vLineMsg = _T("桌號: ", "") + pvTblName + vbLf + vbLf
         EP_Put(psPrinter, vPOut, vLineMsg)
@@ -462,7 +462,7 @@ L1:
         EP_Put(psPrinter, vPOut, vLineMsg)
         vLineMsg = ESC + "!" + Chr(0)  'Font A
         EP_Put(psPrinter, vPOut, vLineMsg)
-        vLineMsg = Chr(28) + "!" + Chr(0)  'Font A
+        vLineMsg = FS + "!" + Chr(0)  'Font A
         EP_Put(psPrinter, vPOut, vLineMsg)
         vLineMsg = _T("請用手機掃描我進行點餐", "") + vbLf
         EP_Put(psPrinter, vPOut, vLineMsg)

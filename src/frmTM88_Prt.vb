@@ -77,12 +77,12 @@ Partial Public Class frmTM88
         DoEvents()
         ' ESC @ resets the printer and drops any modes left by an earlier job, so every mode used
         ' below is set explicitly after this.
-        vData = Chr(27) & "@"
+        vData = ESC & "@"
         EP_Put(vCPrinter, vPortHnd, vData)
 
         'Begin : 位置 
         DoEvents()
-        vData = Chr(27) & "a" & Chr(0)
+        vData = ESC & "a" & Chr(0)
         EP_Put(vCPrinter, vPortHnd, vData)
 
         vSQL = "SELECT *"
@@ -226,19 +226,19 @@ Partial Public Class frmTM88
 
         'Begin: 設定字型 
         If gvCustApp = "TALNONOR" Then
-            vData = Chr(27) & Chr(33) & Chr(0)
+            vData = ESC & Chr(33) & Chr(0)
             EP_Put(vCPrinter, vPortHnd, vData)
 
-            vData = Chr(28) & Chr(33) & Chr(12)
+            vData = FS & Chr(33) & Chr(12)
             EP_Put(vCPrinter, vPortHnd, vData)
 
             vData = "    " & gCorpName & vbCrLf
             EP_Put(vCPrinter, vPortHnd, vData)
 
-            vData = Chr(27) & Chr(33) & Chr(0)
+            vData = ESC & Chr(33) & Chr(0)
             EP_Put(vCPrinter, vPortHnd, vData)
 
-            vData = Chr(28) & Chr(33) & Chr(0)
+            vData = FS & Chr(33) & Chr(0)
             EP_Put(vCPrinter, vPortHnd, vData)
         End If
 
@@ -261,16 +261,16 @@ Partial Public Class frmTM88
         End If
 
         'Begin: 設定字型 
-        vData = Chr(27) & Chr(33) & Chr(0)
+        vData = ESC & Chr(33) & Chr(0)
         ' FS ! 12 sets double width and double height for Kanji characters, while ESC ! 0 keeps
         ' single-byte text normal.
         EP_Put(vCPrinter, vPortHnd, vData)
 
-        vData = Chr(28) & Chr(33) & Chr(12)
+        vData = FS & Chr(33) & Chr(12)
         EP_Put(vCPrinter, vPortHnd, vData)
 
         'Begin: 單號或桌號 
-        vData = Chr(27) & "a" & Chr(1)
+        vData = ESC & "a" & Chr(1)
         EP_Put(vCPrinter, vPortHnd, vData)
 
         If mvPrintCheckNoTblName = "Y" Then
@@ -283,14 +283,14 @@ Partial Public Class frmTM88
             End If
             EP_Line(vCPrinter, vPortHnd, vMsg)
         End If
-        vData = Chr(27) & Chr(33) & Chr(0)
+        vData = ESC & Chr(33) & Chr(0)
         EP_Put(vCPrinter, vPortHnd, vData)
 
-        vData = Chr(28) & Chr(33) & Chr(0)
+        vData = FS & Chr(33) & Chr(0)
         EP_Put(vCPrinter, vPortHnd, vData)
 
         'Begin : 位置 
-        vData = Chr(27) & "a" & Chr(0)
+        vData = ESC & "a" & Chr(0)
         EP_Put(vCPrinter, vPortHnd, vData)
 
         Call EscSetSpace(vPortHnd)  '設定行高及字間距
@@ -313,7 +313,7 @@ Partial Public Class frmTM88
             If goFC.GetParamValue("InvHead3", vInvHead3) Then
                 vInvHead3 = UCase(vInvHead3)
             End If
-            vData = Chr(27) & "a" & Chr(1)
+            vData = ESC & "a" & Chr(1)
             EP_Put(vCPrinter, vPortHnd, vData)
             vData = "" & vInvHead0
             EP_Line(vCPrinter, vPortHnd, vData)
@@ -337,7 +337,7 @@ Partial Public Class frmTM88
                 EP_Line(vCPrinter, vPortHnd, vData)
             End If
 
-            vData = Chr(27) & "a" & Chr(0)
+            vData = ESC & "a" & Chr(0)
             EP_Put(vCPrinter, vPortHnd, vData)
         End If
 
@@ -418,7 +418,7 @@ Partial Public Class frmTM88
         End If
 
         'Begin: 縮小字型 
-        vData = Chr(27) & Chr(33) & Chr(0)
+        vData = ESC & Chr(33) & Chr(0)
         ' The command is prefixed with its own length, low byte then high byte. For the three
         ' bytes of ESC ! 0 this gives Chr(3) & Chr(0).
         vData = Chr(Len(vData) Mod 256) & Chr(Len(vData) \ 256) & vData
@@ -439,10 +439,10 @@ Partial Public Class frmTM88
         sbBarDesc = GetSetting("AP7", "KP", "EscP_DH", "")
         If sbBarDesc = "Y" Then
             '倍寬倍高
-            vData = Chr(27) & Chr(33) & Chr(16)
+            vData = ESC & Chr(33) & Chr(16)
             EP_Put(vCPrinter, vPortHnd, vData)
 
-            vData = Chr(28) & Chr(33) & Chr(8)
+            vData = FS & Chr(33) & Chr(8)
             EP_Put(vCPrinter, vPortHnd, vData)
 
             Call EscSetSpace(vPortHnd)  '設定行高及字間距
@@ -503,7 +503,7 @@ Partial Public Class frmTM88
                 vMsg = Chr(Len(vMsg) Mod 256) & Chr(Len(vMsg) \ 256) & vMsg
                 EP_Put(vCPrinter, vPortHnd, vMsg)
 
-                vData = Chr(27) & Chr(100) & Chr(1)
+                vData = ESC & Chr(100) & Chr(1)
                 vData = Chr(Len(vData) Mod 256) & Chr(Len(vData) \ 256) & vData
                 EP_Put(vCPrinter, vPortHnd, vData)
 
@@ -737,10 +737,10 @@ Skip_PrintItem_None:
         End If
 
         'Begin: 正常字型 
-        vData = Chr(27) & Chr(33) & Chr(0)
+        vData = ESC & Chr(33) & Chr(0)
         EP_Put(vCPrinter, vPortHnd, vData)
 
-        vData = Chr(28) & Chr(33) & Chr(0)
+        vData = FS & Chr(33) & Chr(0)
         EP_Put(vCPrinter, vPortHnd, vData)
 
         vMsg = "--------------------------------------"
@@ -818,11 +818,11 @@ Skip_PrintItem_None:
         EP_Line(vCPrinter, vPortHnd, vMsg)
 
         '--- 倍寬倍高 ---
-        vData = Chr(27) & Chr(33) & Chr(16)
+        vData = ESC & Chr(33) & Chr(16)
         vData = Chr(Len(vData) Mod 256) & Chr(Len(vData) \ 256) & vData
         EP_Put(vCPrinter, vPortHnd, vData)
 
-        vData = Chr(28) & Chr(33) & Chr(12)
+        vData = FS & Chr(33) & Chr(12)
         vData = Chr(Len(vData) Mod 256) & Chr(Len(vData) \ 256) & vData
         EP_Put(vCPrinter, vPortHnd, vData)
 
@@ -832,11 +832,11 @@ Skip_PrintItem_None:
         EP_Line(vCPrinter, vPortHnd, vMsg)
 
         '--- 正常字型 ---
-        vData = Chr(27) & Chr(33) & Chr(0)
+        vData = ESC & Chr(33) & Chr(0)
         vData = Chr(Len(vData) Mod 256) & Chr(Len(vData) \ 256) & vData
         EP_Put(vCPrinter, vPortHnd, vData)
 
-        vData = Chr(28) & Chr(33) & Chr(0)
+        vData = FS & Chr(33) & Chr(0)
         vData = Chr(Len(vData) Mod 256) & Chr(Len(vData) \ 256) & vData
         EP_Put(vCPrinter, vPortHnd, vData)
 
@@ -962,32 +962,32 @@ Skip_PrintItem_None:
         End If
 
         ' FS S 0 0 sets the left and right Kanji character spacing to zero.
-        vData = Chr(28) & "S" & Chr(0) & Chr(0)
+        vData = FS & "S" & Chr(0) & Chr(0)
         vData = Chr(Len(vData) Mod 256) & Chr(Len(vData) \ 256) & vData
         EP_Put(vCPrinter, vPortHnd, vData)
 
         ' ESC d 5 feeds five lines so the last printed text clears the cutter.
-        vData = Chr(27) & "d" & Chr(5)
+        vData = ESC & "d" & Chr(5)
         vData = Chr(Len(vData) Mod 256) & Chr(Len(vData) \ 256) & vData
         EP_Put(vCPrinter, vPortHnd, vData)
 
         ' GS V 1 is a partial cut. With mvChkPrintCheck455Cut "Y" or an SK2 barcode header it is
         ' sent before the final feed-and-cut below, so those receipts get two cut commands.
         If mvChkPrintCheck455Cut = "Y" Then
-            vData = Chr(29) & "V" & Chr(1)
+            vData = GS & "V" & Chr(1)
             vData = Chr(Len(vData) Mod 256) & Chr(Len(vData) \ 256) & vData
             EP_Put(vCPrinter, vPortHnd, vData)
         Else
             Select Case vBarCodeH
                 Case "SK2"
-                    vData = Chr(29) & "V" & Chr(1)
+                    vData = GS & "V" & Chr(1)
                     vData = Chr(Len(vData) Mod 256) & Chr(Len(vData) \ 256) & vData
                     EP_Put(vCPrinter, vPortHnd, vData)
             End Select
         End If
 
         '切斷紙
-        vData = Chr(29) & "VB" & Chr(0)
+        vData = GS & "VB" & Chr(0)
         EP_Put(vCPrinter, vPortHnd, vData)
         DoEvents()
 
