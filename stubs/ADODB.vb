@@ -377,7 +377,7 @@ Namespace Global.ADODB
             End Set
         End Property
 
-        ' rs!name & "" (CClientHandle.7.vb) uses the value, as ADO's default Value does.
+        ' rs!name & "" (CClientHandle.PrintFireAndSelect.vb) uses the value, as ADO's default Value does.
         Public Shared Operator &(f As Field, s As String) As String
             Return f.Value & s
         End Operator

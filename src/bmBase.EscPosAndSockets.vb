@@ -1024,7 +1024,7 @@ L1:
     '--------------------------------------------------------------------
     ' EscSetSpace: 設定行高及字間距 on a handle from EP_Open.
     ' Line height ESC 3 70 and character spacing FS S 0 1 + ESC SP 1, the values the slips send
-    ' elsewhere (frmTM88.13.vb:226,286, frmTM88.15.vb:237,267), built by EPSON_TM.
+    ' elsewhere (TM_LPTCheck, PrintOrderESC), built by EPSON_TM.
     ' The handle says the route: 0 is an IP printer (EP_Open buffers its bytes in mbaEP_Buf until
     ' EP_Close), a handle that answers GetCommTimeouts is a COM/LPT port, any other is a spooler job.
     '--------------------------------------------------------------------
