@@ -49,7 +49,7 @@ Partial Public Class frmTM88
         End If
         ' Step marker that is appended to the error tag, so the log shows the last stage reached,
         ' e.g. "frmTM88_PrintOrderS1.07". Each stage reassigns it before doing its work.
-        Dim lsOPDATE As String = ".00"
+        Dim lsStage As String = ".00"
         Dim vPrinter As String = pvPrinter
         ' An empty printer argument falls back to the saved OrderPrinter setting. The installed
         ' check runs before routing, so every alternate format also receives a checked printer
@@ -70,28 +70,28 @@ Partial Public Class frmTM88
         ' Routing rules: 58mm with ESC goes to PrintOrder58mm, 58mm alone goes to PrintOrder58S1,
         ' ESC alone goes to PrintOrderESC, and neither continues with this layout.
         If lsPrintOrder58mm = "Y" Then
-            lsOPDATE = ".00a"
+            lsStage = ".00a"
             If lsPrintOrderESC = "Y" Then
-                lsOPDATE = ".00b"
+                lsStage = ".00b"
                 PrintOrderS1 = PrintOrder58mm(pvOrderPID, pvOrderTime, vPrinter, pvCopy, pvOrderDate, poFC)
             Else
-                lsOPDATE = ".00c"
+                lsStage = ".00c"
                 PrintOrderS1 = PrintOrder58S1(pvOrderPID, pvOrderTime, vPrinter, pvCopy, pvOrderDate, poFC)
             End If
             Exit Function
         Else
             If lsPrintOrderESC = "Y" Then
-                lsOPDATE = ".00d"
+                lsStage = ".00d"
                 PrintOrderS1 = PrintOrderESC(pvOrderPID, pvOrderTime, vPrinter, pvCopy, pvOrderDate, poFC)
                 Exit Function
             End If
         End If
 
-        lsOPDATE = ".01"
+        lsStage = ".01"
         ' The device is set only after routing, so the alternate formats never touch vsp here.
         vsp.Device = vPrinter
 
-        lsOPDATE = ".02"
+        lsStage = ".02"
         orderH = New ORDERH()
         vSQL = " SELECT *"
         vSQL = vSQL & " From ORDERH"
@@ -116,7 +116,7 @@ Partial Public Class frmTM88
             Exit Function
         End If
 
-        lsOPDATE = ".03"
+        lsStage = ".03"
         orderH.AreaNo = vTD.Item("AreaNo")
         orderH.CheckNo = vTD.Item("CheckNo")
         orderH.CustTotal = vTD.Item("CustTotal")
@@ -149,15 +149,15 @@ Partial Public Class frmTM88
             Else
                 vTD = poFC.Execute(vSQL, 0)
             End If
-            lsOPDATE = ".04"
+            lsStage = ".04"
             Do While Not vTD.EOF
-                lsOPDATE = ".05"
+                lsStage = ".05"
                 vTmp2 = vTmp2 & " " & "/" & vTD.Item("TblName")
                 vTD.MoveNext()
             Loop
         End If
 
-        lsOPDATE = ".06"
+        lsStage = ".06"
         ' In sorted mode, identical lines are grouped and their Qty and Amt are summed. DelMark is
         ' not selected there, so the complimentary tag is never printed in this mode.
         If mvChkOrderSort = "Y" Then
@@ -203,7 +203,7 @@ Partial Public Class frmTM88
         Else
             vTD = poFC.Execute(vSQL, 0)
         End If
-        lsOPDATE = ".07"
+        lsStage = ".07"
         ' No item rows means no document is started and the function returns False.
         If vTD.EOF = True Then
             GoTo ExitSub1
@@ -214,7 +214,7 @@ Partial Public Class frmTM88
         If pvOrderTime = "" Then
             lsMsg = pvOrderPID & " " & _T("補印明細", "")
         Else
-            lsOPDATE = ".08"
+            lsStage = ".08"
             ' A copy ("Y") leaves lsMsg empty and draws no new serial, so reprints do not advance
             ' the order number.
             If pvCopy <> "" AndAlso pvCopy = "Y" Then
@@ -236,7 +236,7 @@ Partial Public Class frmTM88
                         msOrderSerno = 0
                     End If
                 End If
-                lsOPDATE = ".09"
+                lsStage = ".09"
                 Select Case gvHideTimeMark
                     Case "Y"
                         ' Keeps the letter O plus the 3rd and 4th digits of the 4-digit number,
@@ -248,7 +248,7 @@ Partial Public Class frmTM88
             End If
         End If
 
-        lsOPDATE = ".10"
+        lsStage = ".10"
         vFirstOrder = False
         ' The opening QR code is sent as a separate print job before this document. That happens
         ' on the first order, or on any reprint; the document then begins with a rule line.
@@ -265,7 +265,7 @@ Partial Public Class frmTM88
             End If
         End If
 
-        lsOPDATE = ".11"
+        lsStage = ".11"
         vsp.StartDoc()
         With vsp
             .TableSep = "#;"
@@ -279,7 +279,7 @@ Partial Public Class frmTM88
             Else
                 .CurrentY = mvYLT + 100
             End If
-            lsOPDATE = ".12"
+            lsStage = ".12"
             .CurrentX = mvXLT + 500
             .FontName = _T("細明體", "")
             .FontSize = miPrintOrderFontSizeH
@@ -289,7 +289,7 @@ Partial Public Class frmTM88
             Else
                 .CtlText = _T("桌次", "") & ": " & pvOrderPID & vbCrLf
             End If
-            lsOPDATE = ".13"
+            lsStage = ".13"
             .LineSpacing = 110
             .SpaceBefore = 50
             If mvPrintOrderEnterTime = "Y" Then
@@ -297,7 +297,7 @@ Partial Public Class frmTM88
                 .CurrentY = .CurrentY + 30
                 .CtlText = "[" & _T("入座時間", "") & ":" & Format(vGuestTS, "HH:mm") & "]" & vbCrLf
             End If
-            lsOPDATE = ".14"
+            lsStage = ".14"
             Dim vCustNo As String = ""
             If Mid(vTmp2, 1, 3) = "CN:" Then
                 vCustNo = Mid(vTmp2, 4)
@@ -334,7 +334,7 @@ Partial Public Class frmTM88
                 vTmp2 = vTmp2 & " " & _T("電話", "") & ":" & vTel
             End If
 
-            lsOPDATE = ".15"
+            lsStage = ".15"
             If vTmp2 <> "" Then
                 .FontSize = 13
                 .CurrentY = .CurrentY + 30
@@ -357,7 +357,7 @@ Partial Public Class frmTM88
                 ' Keeps HH:mm from the order time, e.g. "12:34:56" gives "12:34".
                 vOrderTime = Mid(pvOrderTime, 1, 5)
             End If
-            lsOPDATE = ".16"
+            lsStage = ".16"
             If msPrintNoSeqNo = "Y" Then
                 If mvPrintOrderNoTime = "Y" Then
                     .CtlText = " " & _T("客數", "") & ": " & orderH.CustTotal & "   " & _T("人員", "") & ":" & FixLenLeft(CStr(vuID), 6) & vbCrLf
@@ -388,7 +388,7 @@ Partial Public Class frmTM88
                     End If
                 End If
             End If
-            lsOPDATE = ".17"
+            lsStage = ".17"
             .CurrentY = .CurrentY + 50
             .DrawLine(mvXLT, .CurrentY, mvXLT + mvWidth, .CurrentY)
             .FontBold = False
@@ -414,7 +414,7 @@ Partial Public Class frmTM88
             .CurrentY = .CurrentY + 100
         End With
 
-        lsOPDATE = ".18"
+        lsStage = ".18"
         vTotalAmt = 0
         vSunItem = 0
         vTtlQty = 0
@@ -433,9 +433,9 @@ Partial Public Class frmTM88
         vOID = msPrintOrderListAll
         vOAmt = 0
 
-        lsOPDATE = ".19"
+        lsStage = ".19"
         Do While Not vTD.EOF
-            lsOPDATE = ".20"
+            lsStage = ".20"
             vItemName = vTD.Item("ItemName") & ""
             vItemType = vTD.Item("ItemType") & ""
             vServQty = Val(vTD.Item("Qty") & "")
@@ -464,7 +464,7 @@ Partial Public Class frmTM88
                 End If
             End If
 
-            lsOPDATE = ".21"
+            lsStage = ".21"
             ' The length guard is needed because Mid with a start of 0 raises an error for
             ' one-character names.
             If vItemName.Length > 1 Then
@@ -477,7 +477,7 @@ Partial Public Class frmTM88
                 vsp.DrawLine(vsp.MarginLeft, vsp.CurrentY, 3500, vsp.CurrentY)
                 vsp.CurrentY = vsp.CurrentY + 200
             Else
-                lsOPDATE = ".22"
+                lsStage = ".22"
                 '-- 20230113
                 If viPrice >= 0 Then
                     vSunItem = vSunItem + 1
@@ -490,7 +490,7 @@ Partial Public Class frmTM88
                     End If
                 End If
 
-                lsOPDATE = ".23"
+                lsStage = ".23"
                 ' S2 and SX rows get a "〜" prefix. Their remark is inlined when the prefixed name
                 ' is under 7 characters and is then cleared, so no separate remark line follows.
                 ' A1, AN, T1 and TN rows are wrapped in parentheses.
@@ -512,7 +512,7 @@ Partial Public Class frmTM88
                         vTtlQty = vTtlQty + vServQty
                 End Select
 
-                lsOPDATE = ".24"
+                lsStage = ".24"
                 ' vTotalAmt collects amounts excluded from the service base. NS, NI, SN, SX, AN
                 ' and TN rows always count. Other rows count only when mvTakeOutNS is on and the
                 ' table is in area 90 or above, is table 0, or the row is take-out.
@@ -530,7 +530,7 @@ Partial Public Class frmTM88
                             End If
                         End If
                 End Select
-                lsOPDATE = ".25"
+                lsStage = ".25"
                 If msPrintOrderNoAmt = "Y" Then
                     u = vItemName
                     If vPriceCap <> "" Then
@@ -565,7 +565,7 @@ Partial Public Class frmTM88
                         End If
                     End If
                 End If
-                lsOPDATE = ".26"
+                lsStage = ".26"
                 ' When listing all rounds, a double rule is drawn once before the first row of the
                 ' current order time, separating it from earlier rounds. No rule is drawn if that
                 ' row is the first counted item. vOID is cleared so the rule appears only once.
@@ -583,7 +583,7 @@ Partial Public Class frmTM88
                     End If
                 End If
                 vsp.AddTable(vTmp1, "", u)
-                lsOPDATE = ".27"
+                lsStage = ".27"
                 ' The row's Remark prints on its own line. It gets an arrow prefix unless
                 ' separator lines are on or the remark is longer than 12 characters.
                 If vTypeNo <> "" Then
@@ -596,20 +596,20 @@ Partial Public Class frmTM88
                 ' vOAmt is the subtotal of every printed row, including negative amounts. Rows
                 ' skipped as "-." and separator rows are not included.
                 vOAmt = vOAmt + viAmt
-                lsOPDATE = ".28"
+                lsStage = ".28"
             End If
 SkipLoop1:
             vTD.MoveNext()
         Loop  ' Detail
 
-        lsOPDATE = ".29"
+        lsStage = ".29"
         vsp.DrawLine(mvXLT, vsp.CurrentY, mvXLT + mvWidth, vsp.CurrentY)
         vsp.FontSize = 12
         vsp.FontBold = False
         vsp.CurrentY = vsp.CurrentY + 50
         vsp.Paragraph = " " & "<" & _T("共", "") & vSunItem & _T("項", "") & ">" ' 共 ... 項
 
-        lsOPDATE = ".30"
+        lsStage = ".30"
         vsp.CurrentY = vsp.CurrentY + 100
         vsp.FontSize = 14
         vsp.FontBold = True
@@ -658,7 +658,7 @@ SkipLoop1:
             End If
         End If
 
-        lsOPDATE = ".31"
+        lsStage = ".31"
         ' Fixed remarks print in Code order. If there are none, nothing is printed here.
         vSQL = "Select * From xxCode Where CodeType = 'OrderRemark' Order By Code"
         If (poFC Is Nothing) Then
@@ -676,13 +676,13 @@ SkipLoop1:
             Loop
         End If
 
-        lsOPDATE = ".32"
+        lsStage = ".32"
         If msPrintOrderTableAgain = "Y" Then
             vsp.CurrentY = vsp.CurrentY + 50
             vsp.Paragraph = " [" & _T("桌次", "") & ":" & pvOrderPID & "]" ' 桌次
         End If
 
-        lsOPDATE = ".33"
+        lsStage = ".33"
         vsp.FontBold = True
         vsp.TextAlign = TextAlignSettings.taCenterMiddle
         vsp.FontSize = 10
@@ -695,7 +695,7 @@ SkipLoop1:
         vsp.Paragraph = "[" & gOPDate & "] "    ' 20150515
 
         vsp.EndDoc()
-        lsOPDATE = ".End"
+        lsStage = ".End"
         PrintOrderS1 = True
 ExitSub1:
         ' Reached both by the empty-items jump and at the end of a normal run. Errors raised here
@@ -705,7 +705,7 @@ ExitSub1:
 ' The error is logged with the current step tag, and Resume Next continues at the statement after
 ' the failing one. Later lines therefore still print, and the function can still return True.
 ErrHand:
-        ErrorSave("frmTM88_PrintOrderS1" & lsOPDATE, "")
+        ErrorSave("frmTM88_PrintOrderS1" & lsStage, "")
         Resume Next
     End Function
 

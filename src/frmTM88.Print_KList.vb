@@ -39,7 +39,7 @@ Partial Public Class frmTM88
         Dim vOrderUserID As Object
         '20140713 add end
         Dim sTitle As Object
-        Dim sCat As String
+        Dim sStage As String
 
         Dim sPrinter As String = pvKPortPrinter
 
@@ -57,7 +57,7 @@ Partial Public Class frmTM88
             rc = Print_KListESC(pvOrderPID, pvOrderTime, sPrinter, pbKPTypeB, Nothing)
         Else
 
-            sCat = ".00"
+            sStage = ".00"
 
             vsp.Device = sPrinter
 
@@ -96,7 +96,7 @@ Partial Public Class frmTM88
                 GoTo SkipPrint
             End If
 
-            sCat = ".01"
+            sStage = ".01"
             oOrderH.AreaNo = CInt(oRS("AreaNo") & "")
             oOrderH.CheckNo = oRS("CheckNo") & ""
             oOrderH.BillTime = oRS("BillTime") & ""
@@ -112,7 +112,7 @@ Partial Public Class frmTM88
             oOrderH.FileDate = oRS("FileDate") & ""
             oOrderH.UpdDate = oRS("UpdDate") & ""
 
-            sCat = ".02"
+            sStage = ".02"
             vRemark = oRS("Remark") & ""
 
             ' A remark starting with this marker marks a joined table. The names of the open
@@ -137,7 +137,7 @@ Partial Public Class frmTM88
             End If
 
 
-            sCat = ".03"
+            sStage = ".03"
             vSQL="Select * From TBLAREA"
             vSQL=vSQL & " WHERE AreaNo = " & CStr(oOrderH.AreaNo)
             If poFC Is Nothing Then
@@ -149,7 +149,7 @@ Partial Public Class frmTM88
                 vAreaName = oRS("Remark") & ""
             End If
 
-            sCat = ".10"
+            sStage = ".10"
 
             ' Base query: kitchen takes K% or AK, drinks take B%. Names starting with "^" or
             ' ending with ".." are excluded. Without an order time, all rounds print in FileDate,
@@ -255,7 +255,7 @@ Partial Public Class frmTM88
                     vSQL=vSQL & "   AND i.OrderTime = " & QuotStr(pvOrderTime)
                 End If
                 vSQL=vSQL & " Order By i.TypeNo, i.ListNo"
-                sCat = ".10_RENRAZO"
+                sStage = ".10_RENRAZO"
             End If
             If poFC Is Nothing Then
                 oRS2 = goFC.ExecuteSet(vSQL)
@@ -264,13 +264,13 @@ Partial Public Class frmTM88
             End If
             ' No matching items counts as success with nothing printed.
             If oRS2.EOF Then
-                sCat = ".11"
+                sStage = ".11"
                 rc = True
                 GoTo SkipPrint
             End If
             ' The staff name comes from the first item row, not from the header.
             vOrderUserID=oRS2("OrderUserID") & ""
-            sCat = ".12"
+            sStage = ".12"
 
             If pbKPTypeB = False Then
                 sKPListFont10 = _T("[菜口單]")
@@ -289,7 +289,7 @@ Partial Public Class frmTM88
                 vSTableName=pvOrderPID
             End If
 
-            sCat = ".15"
+            sStage = ".15"
             With vsp
                 ' In AddTable strings, "#" separates columns and ";" ends a row.
                 .TableSep="#;"
@@ -312,7 +312,7 @@ Partial Public Class frmTM88
                     .Paragraph = vRows
                 End If
 
-                sCat = ".21"
+                sStage = ".21"
 
                 .FontSize = 12
                 .LineSpacing = 110
@@ -352,7 +352,7 @@ Partial Public Class frmTM88
                 .LineSpacing = 110
             End With
 
-            sCat = ".22"
+            sStage = ".22"
 
             vStdAmt = 0
             vRowNo = 0
@@ -369,7 +369,7 @@ Partial Public Class frmTM88
 
             bKPListCpyLine = False
             If gvCustApp = "LANRAREL" Then bKPListCpyLine = True
-            sCat = ".25"
+            sStage = ".25"
             Do Until oRS2.EOF
                 vStoreID = oRS2("StoreID") & ""
                 Select Case mvSortByType
@@ -384,7 +384,7 @@ Partial Public Class frmTM88
                         vOldStoreID = vStoreID
                 End Select
 
-                sCat = ".30"
+                sStage = ".30"
                 vItemName = oRS2("ItemName") & ""
                 vItemType = oRS2("ItemType") & ""
                 vQty = ValFS(oRS2("Qty") & "")
@@ -404,7 +404,7 @@ Partial Public Class frmTM88
                 ' Names ending in "-." print nothing and are not counted.
                 If RightFS(vItemName, 2) = "-." Then
                 Else
-                    sCat = ".31"
+                    sStage = ".31"
                     ' This name draws a divider and is not counted as an item.
                     If vItemName = "------" Then
                         vsp.CurrentY = vsp.CurrentY + 100
@@ -432,11 +432,11 @@ Partial Public Class frmTM88
                                 vSaved = vSaved + vQty
                         End Select
 
-                        sCat = ".32"
+                        sStage = ".32"
                         sTitle = vItemName
                         If msPrintKListWithAmt <> "Y" Then
 
-                            sCat = ".33"
+                            sStage = ".33"
                             If vPriceCap <> "" Then
                                 sTitle = sTitle & "-" & vPriceCap
                             End If
@@ -461,7 +461,7 @@ Partial Public Class frmTM88
 
                             vsp.AddTable(vTotCpy, "", vRows)
                         Else
-                            sCat = ".34"
+                            sStage = ".34"
 
                             If vPriceCap <> "" Then
                                 sTitle = sTitle & "-" & vPriceCap
@@ -487,7 +487,7 @@ Partial Public Class frmTM88
                             End If
                             vsp.AddTable(vTotCpy, "", vRows)
                         End If
-                        sCat = ".35"
+                        sStage = ".35"
                         ' For LANRAREL the remark is printed on its own indented line instead of
                         ' inside the title.
                         If bKPListCpyLine And Not sRemark = "" Then
@@ -502,7 +502,7 @@ Partial Public Class frmTM88
                             Case Else
                         End Select
 
-                        sCat = ".36"
+                        sStage = ".36"
                         sPOItemName = "-"
                         ' Look-ahead: following rows of type A1, AN, T1 or TN are folded into one
                         ' indented line under this item, e.g. "-Egg*2-hot Rice ". The first other
@@ -514,7 +514,7 @@ Partial Public Class frmTM88
                                 oRS2.MoveLast()
                                 Exit Do
                             End If
-                            sCat = ".37"
+                            sStage = ".37"
                             sOItemType = oRS2("ItemType") & ""
 
                             Select Case sOItemType
@@ -539,13 +539,13 @@ Partial Public Class frmTM88
                         ' The total adds only this row's Amt. Rows folded in by the look-ahead and
                         ' S3 rows are never added.
                         vStdAmt = vStdAmt + ValFS(CStr(dAmt))
-                        sCat = ".39"
+                        sStage = ".39"
                     End If
                 End If
 GetNextRecord:
                 oRS2.MoveNext()
             Loop
-            sCat = ".40"
+            sStage = ".40"
             With vsp
                 .DrawLine(mvXLT, .CurrentY, mvXLT + mvWidth, .CurrentY)
                 .FontSize = 12
@@ -611,9 +611,9 @@ ExitProc:
         Print_KList = rc
         Exit Function
 
-' sCat names the stage that failed. rc keeps its value, so an error before the end returns False.
+' sStage names the stage that failed. rc keeps its value, so an error before the end returns False.
 ErrorHandler:
-        Call ErrorProc("Print_KList" & sCat)
+        Call ErrorProc("Print_KList" & sStage)
         Resume ExitProc
         Resume Next
     End Function 'Print_KList
