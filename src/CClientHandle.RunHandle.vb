@@ -492,11 +492,8 @@ EndSub:
                     iDataLength += iEndIndex
 
                     iPending = nBytes - iEndIndex - 1
-                    If iPending > 0 Then
-                        Array.Copy(bReturnData, iEndIndex + 1, bReturnData, 0, iPending)
-                    Else
-                        iPending = 0
-                    End If
+                    If iPending > 0 Then Array.Copy(bReturnData, iEndIndex + 1, bReturnData, 0, iPending)
+
 
                     ' 全部資料匯總完成
 
