@@ -139,7 +139,7 @@ Partial Public Class frmTM88
         EP_Put(pvPrinter, mhPrinter, sTmp)
 
         Dim sOrderUserID As String
-        sOrderUserID = CStr(rs.Item("UserID") & "")
+        sOrderUserID = CStr(rs.Item("OrderUserID") & "")
 
         If pvCopy <> "" Then
             If pvCopy = "Y" Then

@@ -147,10 +147,10 @@ Public Class OrderSlipTests
 
     ''' <summary>Sorted, the round's like lines are merged; ItemName is named by its table in the join.</summary>
     <Theory>
-    <InlineData("Y", "")>
-    <InlineData("", "Y")>
-    <InlineData("Y", "Y")>
-    Public Sub Sorted_order_slip_prints_the_rounds_items(ps58mm As String, psESC As String)
+    <InlineData("Y", "", "人員:U1")>
+    <InlineData("", "Y", "人員: U1")>
+    <InlineData("Y", "Y", "")>
+    Public Sub Sorted_order_slip_prints_the_rounds_items(ps58mm As String, psESC As String, psStaff As String)
         NewOrder()
         Route(PRN, ps58mm, psESC)
         Slip("PrintOrderSort", "Y")
@@ -158,6 +158,7 @@ Public Class OrderSlipTests
         Dim s As String = Env.Printed(PRN).Single()
         Assert.Contains("Beef Noodle", s)
         Assert.Contains("Green Tea", s)
+        Assert.Contains(psStaff, s)
     End Sub
 
     ''' <summary>Listing every round charges the service rate on the printed rows that are not NS.</summary>
