@@ -217,6 +217,8 @@ ErrorHandler:
 
         Catch ex As Exception
             WriteErr(ex, msThreadID & ":MsgSelect_ExecuteCMD", msErrFile)
+            If Not lvCnt Is mCnt And Not lvCnt Is Nothing Then lvCnt.Close()
+            Return psAPID & psCmdType & "99000000" & _T("無法執行:", "") & psCmd
         End Try
 
         '----FIELD NAME---v2

@@ -89,6 +89,7 @@ Public Class ServerCommandTests
         Assert.Equal("TESTSELECT00000000itemcode" & T & "price1" & T & "filedate;DBType_C" & T & "N" & T & "D;" & Rows, Env.Send("SELECT", Q, "04"))
         Assert.EndsWith(";'CMDI2'" & T & "'30.50'" & T & "'2026/01/02 03:04:05';RECORD_2", Env.Send("SELECT", Q, "10"))
         Assert.Equal("TESTSELECT00000000", Env.Send("SELECT", "select itemcode from menuitem where itemcode = 'CMDI9'"))
+        Assert.StartsWith("TESTSELECT99000000", Env.Send("SELECT", "select nosuchcolumn from menuitem"))
     End Sub
 
     <Fact>
