@@ -274,7 +274,7 @@ ErrorHandler:
                             Else
                                 If lvValue = "" Then
                                     lvValue = ""
-                                Else
+                                ElseIf lvDT <> ADODB.DataTypeEnum.adDBTime Then
                                     lvValue = Format(CVDate(lvValue), "yyyy/MM/dd")
                                 End If
                             End If

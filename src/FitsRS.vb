@@ -58,11 +58,11 @@ Public Class FitsRS
 
                 If Me.DataType(piIndex) = FitsDataType.DateTime Then
                     ' Values longer than 10 characters keep their time part, values of 8 to 10
-                    ' characters get the calendar date only, and anything shorter is returned
-                    ' unchanged.
+                    ' characters get the calendar date only unless the column holds times, and
+                    ' anything shorter is returned unchanged.
                     If ls.Length > 10 Then
                         ls = FormatFS(CVDate(ls), gCalendar & " HH:mm:ss")
-                    ElseIf ls.Length >= 8 Then
+                    ElseIf ls.Length >= 8 AndAlso _recordSet.Fields(piIndex).Type <> ADODB.DataTypeEnum.adDBTime Then
                         ls = FormatFS(CVDate(ls), gCalendar)
                     End If
                 End If
