@@ -632,7 +632,7 @@ L1:
             liReadSize = pSR.Read(lbDataToRead, 0, lbDataToRead.Length)
             If liReadSize <= 0 Then
                 lsPos = "02.i<=0"
-                Exit Do
+                Exit Function
             End If
             lsPos = "03"
             liPos = Array.IndexOf(lbDataToRead, CByte(3))
@@ -651,9 +651,9 @@ L1:
                 End If
 
                 If psUTF8MODE = "Y" Then
-                    psReceive = System.Text.Encoding.UTF8.GetString(lbDataAll, 0, lbDataAll.Length)
+                    psReceive = System.Text.Encoding.UTF8.GetString(lbDataAll, 0, lbDataAll.Length - 1)
                 Else
-                    psReceive = System.Text.Encoding.Default.GetString(lbDataAll, 0, lbDataAll.Length)
+                    psReceive = System.Text.Encoding.Default.GetString(lbDataAll, 0, lbDataAll.Length - 1)
                 End If
 
                 Exit Do
@@ -868,7 +868,7 @@ L1:
         Resume Next
     End Sub
 
-    Function StrToHex(ByRef Data As String) As String
+    Function StrToHex(ByVal Data As String) As String
         Dim dat As String
         StrToHex = ""
         Do Until Data.Length <= 0
