@@ -452,6 +452,7 @@ ErrHand:
                     Pause(0.1)
                     bRet = PortRead(iPtr, paResponse, Len_Byte, i)
                     PortClose(iPtr)
+                    EP_Talk = bRet
                 End If
             Case Else
                 If InStr(psPrinter, ".") <= 0 Then
