@@ -246,6 +246,7 @@ Partial Public Class CClientHandle
                 MsgPOrder = psAPID & psCmdType & "99000000" & _T("刪除或修改訂單時,要有訂單編號", "")
                 Exit Function
             Else
+                mCnt.BeginTrans()
                 sSQL = "delete from po_h where orderno = " & QuotStr(uRecH.OrderNo, False)
                 mCnt.Execute(sSQL)
                 sSQL = "delete from po_i where orderno = " & QuotStr(uRecH.OrderNo, False)
@@ -301,6 +302,7 @@ Partial Public Class CClientHandle
         If uRecH.AddNew(mCnt) = False Then
             sLog = "MsgPORDER_Fail:(uRecH.AddNew)" & uRecH.OrderNo
             WriteLog(sLog, msLogFile)
+            If sCmd = "UPD" Then mCnt.RollbackTrans()
             MsgPOrder = psAPID & psCmdType & "99000000" & _T("新增訂單失敗", "")
             Exit Function
         End If
@@ -348,12 +350,14 @@ Partial Public Class CClientHandle
             If uRecI.AddNew(mCnt) = False Then
                 sLog = "MsgPORDER_Fail:(uRecI.AddNew)" & uRecI.ItemName
                 WriteLog(sLog, msLogFile)
+                If sCmd = "UPD" Then mCnt.RollbackTrans()
                 MsgPOrder = psAPID & psCmdType & "99000000" & _T("新增訂單明細失敗", "")
                 Exit Function
             End If
         Next
         sSQL = "update po_h set amt = " & uRecH.Amt & " where orderno = " & QuotStr(uRecH.OrderNo, False)
         mCnt.Execute(sSQL)
+        If sCmd = "UPD" Then mCnt.CommitTrans()
 
         sMsgItem = "PO_NO:" & uRecH.OrderNo
         RaiseEvent NotifyEvent(sMsgItem)
@@ -365,6 +369,9 @@ L0:
         Exit Function
 L1:
         ErrorSave("MsgPORDER", "")
+        On Error Resume Next
+        If sCmd = "UPD" Then mCnt.RollbackTrans()
+        MsgPOrder = psAPID & psCmdType & "99000000" & _T("新增訂單失敗", "")
         GoTo L0
         Resume Next
     End Function

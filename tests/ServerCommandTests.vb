@@ -45,8 +45,13 @@ Public Class ServerCommandTests
     End Sub
 
     <Fact>
-    Public Sub PORDER_UPD_without_number_answers_99()
+    Public Sub PORDER_UPD_that_fails_answers_99_and_keeps_the_order()
         Assert.StartsWith("TESTPORDER99000000", Env.Send("PORDER", "UPD" & T & T & "MPO" & T & "x" & T & "0912" & T & T & T & T & T & T & "0" & T))
+        Assert.Equal("TESTPORDER00000000CMDPO2", Env.Send("PORDER", "ADD" & T & "CMDPO2" & T & "MPO" & T & "王小明" & T & "0912" & New String(T(0), 7) &
+                                                         ";951" & T & "紅茶" & T & T & "30" & T & "1" & T & "30" & New String(T(0), 7) & "CMDI2"))
+        ' a header cut short after the phone number
+        Assert.StartsWith("TESTPORDER99000000", Env.Send("PORDER", "UPD" & T & "CMDPO2" & T & "MPO" & T & "x" & T & "0912"))
+        Assert.Equal("王小明|30.00|1", Env.Sql("SELECT custname || '|' || amt || '|' || (SELECT count(*) FROM po_i WHERE orderno = 'CMDPO2') FROM po_h WHERE orderno = 'CMDPO2'"))
     End Sub
 
     <Fact>
