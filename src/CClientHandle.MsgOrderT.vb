@@ -272,8 +272,8 @@ Partial Public Class CClientHandle
             GoTo ErrorHandlerEnd
         End If
 
-        ' poI is reused for every item line. Fields not reassigned inside the loop, such as
-        ' KPType, keep the value from the previous line.
+        ' poI is reused for every item line. Fields not reassigned inside the loop keep the value
+        ' from the previous line.
         poI.TypeName = sOrderType '商品大類
         poI.TypeNo = 99 '商品大類
         poI.AreaCode = poH.AreaCode  '區域
@@ -293,10 +293,11 @@ Partial Public Class CClientHandle
         poI.PriceType = "1"
 
         H_Amt = 0
-        ' The last segment is the count, so it is excluded. ListNo equals the segment position,
-        ' which leaves gaps where lines are skipped.
+        ' The last segment is the count, so it is excluded. ListNo counts the segments, which
+        ' leaves gaps where lines are skipped, and continues after a set's sub-items.
         For nCnt = 1 To UBound(sArrCmd) - 1
-            poI.ListNo = nCnt
+            nListNo += 1
+            poI.ListNo = nListNo
             sArrData = Split(sArrCmd(nCnt), "|")
             ' A line needs at least 6 fields. Shorter lines are logged and skipped.
             If UBound(sArrData) < 5 Then
@@ -305,9 +306,10 @@ Partial Public Class CClientHandle
                 Continue For
             End If
             poI.TypeName = sOrderType '商品大類
-            ' This resets the category to the order type and 99 so that a failed lookup does not
-            ' carry over the previous line's category.
+            ' This resets the category to the order type and 99, and the kitchen type to none, so
+            ' that a failed lookup does not carry over the previous line's.
             poI.TypeNo = 99 '商品大類
+            poI.KPType = ""
 
             sIMItemCode = sArrData(0) '商品編號
             sIMItemName = sArrData(1) '品項名稱

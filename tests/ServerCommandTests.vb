@@ -57,10 +57,10 @@ Public Class ServerCommandTests
     <Fact>
     Public Sub ORDERT_stores_outside_orders_with_menu_lookups()
         Dim sMT As String = "MT|CMDT-MT1|2026/12/14|2026/12/15|18:00|C001|收件人|200|50|備註|外帶|A1|V01|地址|0912|12345678|CASH|自取|S9"
-        Dim sLines As String = ";CMDIX|不明|1|50|50|;CMDI1|牛肉麵A|1|150|150|小辣;2"
+        Dim sLines As String = ";CMDIX|不明|1|50|50|;CMDI1|牛肉麵A|1|150|150|小辣;CMDIY|不明|1|0|0|;3"
         Assert.Equal("TESTORDERT00000000CMDT-MT1", Env.Send("ORDERT", sMT & sLines))
         Assert.Equal("外帶|C001|自取|S9|S9|200.00|true", Env.Sql("SELECT ordertype || '|' || custname || '|' || shipterm || '|' || storeid || '|' || sourceid || '|' || amt || '|' || (abs(extract(epoch FROM localtimestamp - upddate)) < 120) FROM po_h WHERE orderno = 'CMDT-MT1'"))
-        Assert.Equal("1:99:MT::不明,2:951:麵類:K1:牛肉麵A", Env.Sql("SELECT string_agg(listno || ':' || typeno || ':' || typename || ':' || kptype || ':' || itemname, ',' ORDER BY listno) FROM po_i WHERE orderno = 'CMDT-MT1'"))
+        Assert.Equal("1:99:MT::不明,2:951:麵類:K1:牛肉麵A,3:99:MT::不明", Env.Sql("SELECT string_agg(listno || ':' || typeno || ':' || typename || ':' || kptype || ':' || itemname, ',' ORDER BY listno) FROM po_i WHERE orderno = 'CMDT-MT1'"))
         ' the same MT order again replaces it
         Assert.Equal("TESTORDERT00000000CMDT-MT1", Env.Send("ORDERT", sMT.Replace("C001", "C002") & ";CMDI2|紅茶|2|30|60|;1"))
         Assert.Equal("C002|1", Env.Sql("SELECT custname || '|' || (SELECT count(*) FROM po_i WHERE orderno = 'CMDT-MT1') FROM po_h WHERE orderno = 'CMDT-MT1'"))

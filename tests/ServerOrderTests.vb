@@ -243,4 +243,19 @@ Public Class ServerOrderTests
         Assert.Equal({"TESTORDERB99000000點餐認證碼錯誤", "TESTORDERB00000000", "TESTORDLST00000000"}, a)
         Assert.Contains("ORDER:PC1-1,LIST", mEvents)
     End Sub
+
+    ' CustApp LION (xxPARAM, read as a handler starts) adds a set's sub-items after its S1 line.
+    <Fact>
+    Public Sub ORDERT_for_LION_numbers_the_next_line_after_a_sets_sub_items()
+        Sql("DELETE FROM menuitem WHERE typeno = 961; DELETE FROM menutype WHERE typeno = 961; DELETE FROM po_h WHERE orderno = 'LN1'; DELETE FROM po_i WHERE orderno = 'LN1';" &
+            "INSERT INTO menutype (typeno, typename) VALUES (961, '套餐');" &
+            "INSERT INTO menuitem (typeno, itemname, itemcode, itemtype, remark, price1) VALUES (961, 'Set A', 'LNI1', 'S1', '', 200), (961, 'Soup', '', 'Q1', 'Set A', 0), (961, 'Rice', '', 'Q1', 'Set A', 0);" &
+            "INSERT INTO xxparam (paramid, paramvalue) VALUES ('CustApp', 'LION')")
+        Try
+            Assert.Equal("TESTORDERT00000000LN1", SendWith("msCustAPP", "LION", "ORDERT01UE|LN1|2026/12/14|2026/12/14|19:00|Wu|230|0||addr;LNI1|Set A|1|200|200||S1;LNIX|Tea|1|30|30|;2")(0))
+        Finally
+            Sql("DELETE FROM xxparam WHERE paramid = 'CustApp'")
+        End Try
+        Assert.Equal("4|4", Sql("SELECT count(DISTINCT listno) || '|' || max(listno) FILTER (WHERE itemname = 'Tea') FROM po_i WHERE orderno = 'LN1'"))
+    End Sub
 End Class
